@@ -1,0 +1,7 @@
+# Builds every part: the native stand-ins in stubs/ with gcc, then the solution with the .NET SDK.
+.PHONY: all test
+all:
+	@for d in stubs/*/; do if [ -f $$d/Makefile ]; then $(MAKE) -C $$d || exit 1; fi; done
+	dotnet build All.slnx
+test: all
+	dotnet test All.slnx --no-build
