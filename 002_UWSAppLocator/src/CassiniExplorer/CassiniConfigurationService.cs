@@ -135,7 +135,7 @@ namespace CassiniExplorer
             foreach (UwsConfig.ListenAddress la in webAppConfig.ListenAddresses)
             {
                 string listenAddress = la.RawAddress;
-                string port = listenAddress.Substring(listenAddress.LastIndexOf(':') + 1);
+                string port = listenAddress.Substring(listenAddress.LastIndexOf(':') + 1).Split('/')[0];
                 if (port.EndsWith("/"))
                 {
                     port = port.TrimEnd('/');

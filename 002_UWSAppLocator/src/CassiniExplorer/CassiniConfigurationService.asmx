@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="CassiniConfigurationService.cs" Class="CassiniExplorer.CassiniConfigurationService" %>

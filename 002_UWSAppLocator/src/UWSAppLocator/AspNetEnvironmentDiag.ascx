@@ -1,0 +1,1 @@
+../WebApplicationTest/AspNetEnvironmentDiag.ascx
