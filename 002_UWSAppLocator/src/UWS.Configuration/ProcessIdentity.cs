@@ -1,0 +1,12 @@
+namespace UWS.Configuration
+{
+    /// <summary>
+    /// The account a host pool's process runs under.
+    /// </summary>
+    public enum ProcessIdentity
+    {
+        LocalSystem,
+        LocalService,
+        NetworkService
+    }
+}
