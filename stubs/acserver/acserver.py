@@ -94,13 +94,15 @@ def handle(message):
         words.append("%s=%s" % (e.tag, shlex.quote(value)))
     line = " ".join(words)
     sync_id = query.findtext("SyncID")
-    if sync_id is not None:
-        result = answer(cmd, query)
-        line += " -> " + shlex.quote(result)
-        reply_to = query.find("AnswerID")
-        if reply_to is not None and reply_to.get("myID"):
-            send(reply_to.get("myID"), perform("syncGetResult", [("SyncID", sync_id), ("Answer", result)]))
-    print(line, flush=True)
+    if sync_id is None:
+        print(line, flush=True)
+        return
+    result = answer(cmd, query)
+    # Printed before the reply leaves, so a caller that has its answer finds the line written.
+    print(line + " -> " + shlex.quote(result), flush=True)
+    reply_to = query.find("AnswerID")
+    if reply_to is not None and reply_to.get("myID"):
+        send(reply_to.get("myID"), perform("syncGetResult", [("SyncID", sync_id), ("Answer", result)]))
 
 
 def events_from_input():
