@@ -4,4 +4,4 @@ all:
 	@for d in stubs/*/; do if [ -f $$d/Makefile ]; then $(MAKE) -C $$d || exit 1; fi; done
 	dotnet build All.slnx
 test: all
-	dotnet test All.slnx --no-build
+	xvfb-run -a dotnet test All.slnx --no-build
