@@ -53,6 +53,7 @@ namespace UWS.Host
                         {
                             emergencyChannel = new IpcServerChannel(port, port);
                             ChannelServices.RegisterChannel(emergencyChannel, false);
+                            Console.WriteLine("uwshost {0:B}: process {1} serving on IPC port {2}", environment.HostID, environment.ProcessID, port);
                             return;
                         }
                         catch
