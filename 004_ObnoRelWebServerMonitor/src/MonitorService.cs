@@ -67,7 +67,7 @@ namespace ObnoRel.WebServer.Monitor
                             client.TryToReloadApplicationsFromOutsideOfMonitoringLoop();
                         }
                         break;
-                    case "suspend":
+                    case "suspend" when command.Length == 2:
                         Guid appID = new Guid(command[1]);
                         if (client.appPoolConfigData.Applications.ContainsKey(appID))
                             client.SuspendApp(appID);
