@@ -89,7 +89,7 @@ Public Class Global_asax
         Session(usersConfigFile) = Server.MapPath(usersConfigFile)
         Dim interval As String
         Dim ini As New INIFile
-        Dim dataFile As String = "~\config\data.udl", AccessFile As String = "~\config\param.udl"
+        Dim dataFile As String = "~/config/data.udl", AccessFile As String = "~/config/param.udl"
         Dim trans As New Translation("", Session("app_name"))
         Session("Translation") = trans
 
@@ -288,7 +288,7 @@ Public Class Global_asax
                 ' (returns "Unonscious request"), and access to the CSS file gets a Response.Redirect("~/Home.aspx") => Html error.
                 ' So we would need to debug here to give correct permissions to be able to TEST REPORTS properly. To test a report : call a call this way : 
                 '   /Common/Report/Telerik.ReportViewer.axd?format=PDF&reportname=CARD_L&report=<name_of_report>&paramlist=@filter_id=<filter_id>
-            ElseIf path.EndsWith("getFromCard.aspx") Then
+            ElseIf path.EndsWith("getFromCard.aspx") Or path.EndsWith("Rss.aspx") Then
                 authL = Authorizations.Visualisation
             Else
                 ' A signed-in user is refused any page not listed here.
@@ -492,10 +492,10 @@ Public Class Global_asax
     ''' <summary>
     ''' One log file per day, named when this application instance is created.
     ''' </summary>
-    Private logFile = "~\config\debug-" & Format(DateTime.Now, "yyyy-MM-dd") & ".log"
+    Private logFile = "~/config/debug-" & Format(DateTime.Now, "yyyy-MM-dd") & ".log"
 
-    Private Const configFile = "~\config\config.ini"
-    Private Const usersConfigFile = "~\config\usersConfig.ini"
+    Private Const configFile = "~/config/config.ini"
+    Private Const usersConfigFile = "~/config/usersConfig.ini"
 
     ''' <summary>
     ''' These defaults stay on until a session start reads config.ini.

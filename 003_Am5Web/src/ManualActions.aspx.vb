@@ -54,9 +54,9 @@ Public Class ManualActions1
         Dim success As Boolean = False
 
         Try
-            success = QueueMsg.setInputGroupState(inputGroupId, InputGroupStates.Disabled, 30)
+            success = QueueMsg.setInputGroupState(inputGroupId, InputGroupStates.Disarm_DuringMinutes, 30)
         Catch ex As Exception
-            Log.err(ex, "Could not set InputGroup ID " & inputGroupId & " to State " & InputGroupStates.Disabled.ToString() & " during 30 minutes")
+            Log.err(ex, "Could not set InputGroup ID " & inputGroupId & " to State " & InputGroupStates.Disarm_DuringMinutes.ToString() & " during 30 minutes")
         End Try
 
         setStatus(success)

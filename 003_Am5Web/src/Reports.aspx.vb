@@ -83,10 +83,10 @@ Public Class Reports
                                   & " AND Mode>0) ) )"
         ' Filtro per data
         If FromCheckBox.Checked Then
-            whereList.Add("EventDate >= " & ORM.getSQLDateTime(CDate(FromDate1.SelectedDate)))
+            whereList.Add("EventDate >= " & orm.ORM.getSQLDateTime(CDate(FromDate1.SelectedDate)))
         End If
         If ToCheckBox.Checked Then
-            whereList.Add("EventDate <= " & ORM.getSQLDateTime(CDate(ToDate1.SelectedDate)))
+            whereList.Add("EventDate <= " & orm.ORM.getSQLDateTime(CDate(ToDate1.SelectedDate)))
         End If
 
         If selectedValue = "Report1" Then
@@ -221,7 +221,7 @@ Public Class Reports
         ToDate1.DateInput.DisplayDateFormat = CStr(Session("date_format"))
 
         Dim query As String = "select top 1 [EventCaption] from rptJournalSimple"
-        ORM.getDataTable(query)
+        orm.ORM.getDataTable(query)
     End Sub
 
     ' Traduce la pagina

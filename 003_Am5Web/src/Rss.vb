@@ -23,7 +23,7 @@ Public Class Rss
         xml.WriteElementString("description", "Amadeus5: Les derniers évènements")
 
         ' On va  rechercher dans la base les dernières lignes de logs enregistées en base
-        logList = orm.LogRecord.SelectLastRecords(CInt(Application("last_log_records")))
+        logList = orm.LogRecord.SelectLastRecords(CInt(Session("log_count")))
         For Each lr As orm.LogRecord In logList
             xml.WriteStartElement("item")
             xml.WriteElementString("title", lr.Text)

@@ -86,7 +86,7 @@ Public Class Translation
     Public Function tr(ByVal dbKey As String, ByVal defaultValue As String, ByVal screen As String _
                        , Optional ByVal tableName As String = "", Optional fieldName As String = "Field") As String
 
-        Dim k As String = screen & ":" & dbKey
+        Dim k As String = tableName & ":" & screen & ":" & dbKey
         If (defaultValue = "") Then defaultValue = dbKey
 
         If Not _cache.ContainsKey(k) Then

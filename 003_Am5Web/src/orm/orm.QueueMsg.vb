@@ -30,7 +30,7 @@ Public Class QueueMsg
 
     Public Shared Function setRelayState(ByRef relayID As Integer, ByRef relayState As Integer _
                                          , Optional ByRef delay As Integer = 3) As Boolean
-        If (relayState = acAPI.API.States.RelayStates.Activate) Then
+        If (relayState = acAPI.API.RelayStates.Delay) Then
             Dim msg As String = "<query><OutputID>" & relayID.ToString & "</OutputID>" _
                 & "<Delay>" & delay.ToString & "</Delay></query>"
             Return queueMsg("ActivateRelay", msg)

@@ -2,7 +2,7 @@ Imports Telerik.Reporting
 Imports Telerik.Reporting.Drawing
 
 
-Partial Public Class Rapport
+Partial Public Class Report1
     Inherits Telerik.Reporting.Report
     Public Sub New()
         ' Builds the report items defined in the designer; keep it as the first call.

@@ -1,0 +1,1 @@
+<%@ Application Inherits="Am5Web.Global_asax" Language="VB" %>
