@@ -60,7 +60,7 @@ INSERT INTO userSOC VALUES (1, 1, 1), (1, 2, 1), (2, 1, 1), (2, 2, 0);
 INSERT INTO PC VALUES (1, 'localhost', 1, 1, datetime('now', 'localtime'), 3);
 
 INSERT INTO Multilang VALUES
- ('Nam', 'Web', 'EN', 'Access control web'),
+ ('Nam', 'Web', 'EN', 'Access control'),
  ('lblLabels_0', 'frmLogin', 'EN', 'User:'), ('lblLabels_1', 'frmLogin', 'EN', 'Password:'), ('btnLogin', 'frmLogin', 'EN', '&Sign in'),
  ('Home', 'Web', 'EN', 'Latest events'), ('ID_Cardholders', 'Menu', 'EN', 'Cardholders'), ('ID_Intervention', 'Menu', 'EN', 'Manual actions'),
  ('ID_Report', 'Menu', 'EN', 'Reports'), ('ID_Logoff', 'Menu', 'EN', 'Log off'), ('Disconnect', 'Web', 'EN', 'Log off'),
