@@ -60,13 +60,13 @@ Public Class ReportPreview
             r.txtFrom.Value = tr.tr("From", r.txtFrom.Value, "rptJournal", "", "Field")
             r.txtData.Value = tr.tr("Data", r.txtData.Value, "rptJournal", "", "Field")
             r.TextBox3.Value = tr.tr("FootNote", "Printed on", "rptJournal", "", "Field") & " " & Now
-            r.TextBox9.Value = "= '" & tr.tr("Page", "Page", "rptJournal", "", "Field") & "' + PageNumber + ' / ' + PageCount"
+            r.TextBox9.Value = "= '" & tr.tr("Page", "Page", "rptJournal", "", "Field") & " ' + PageNumber + ' / ' + PageCount"
         ElseIf TypeOf report Is Report2 Then
             Dim r As Report2 = report
             s = tr.tr("Top10Events", r.titleTextBox.Value, "Web", "", "Field")
             r.titleTextBox.Value = s
             r.TextBox3.Value = tr.tr("FootNote", "Printed on", "rptJournal", "", "Field") & " " & Now
-            r.TextBox9.Value = "= '" & tr.tr("Page", "Page", "rptJournal", "", "Field") & "' + PageNumber + ' / ' + PageCount"
+            r.TextBox9.Value = "= '" & tr.tr("Page", "Page", "rptJournal", "", "Field") & " ' + PageNumber + ' / ' + PageCount"
             r.eventCaptionCaptionTextBox.Value = tr.tr("EventCaption", r.eventCaptionCaptionTextBox.Value, "Web", "", "Field")
             r.cntCaptionTextBox.Value = tr.tr("Count", r.cntCaptionTextBox.Value, "Web", "", "Field")
         End If
@@ -81,7 +81,7 @@ Public Class ReportPreview
             If dict.ContainsKey("top") Then
                 ' Filtering by TOP condition
                 top = dict("top")
-                sql = Regex.Replace(sql, "SELECT (TOP \d+)?", "SELECT " & top, RegexOptions.IgnoreCase)
+                sql = Regex.Replace(sql, "SELECT (TOP \d+)?", "SELECT " & top & " ", RegexOptions.IgnoreCase)
             End If
 
             If dict.ContainsKey("where") Then

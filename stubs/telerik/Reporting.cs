@@ -1,9 +1,17 @@
 // Stands in for Telerik Reporting (Telerik.Reporting, its Drawing and Charting namespaces) and its web
-// ReportViewer: the report model the report classes build in InitializeComponent. Rendering a report
-// (ReportViewer) is still to come: the viewer shows the report's name only.
+// ReportViewer: the report model the report classes build in InitializeComponent, the report's data read
+// through the ADO.NET provider its SqlDataSource names, and a viewer that renders the report as one HTML
+// page (no Telerik.ReportViewer.axd, no export): the page header, a row of the detail section for each data
+// row, the page footer, a chart as a table of its data. Text box values: plain text, or expressions of
+// the forms the reports use: =Fields.X, and '...' + PageNumber + PageCount + Now() + Fields.X joined by +.
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.Configuration;
+using System.Data;
+using System.Data.Common;
+using System.Globalization;
+using System.Linq;
 using System.Drawing;
 using System.Web.UI;
 using System.Web.UI.WebControls;
@@ -154,6 +162,27 @@ namespace Telerik.Reporting
         public string ConnectionString { get; set; }
         public string ProviderName { get; set; }
         public string SelectCommand { get; set; }
+
+        /// <summary>Runs SelectCommand through the provider factory that the configuration registers for
+        /// ProviderName (Mono's DbProviderFactories.GetFactory(name) keeps its own for System.Data.OleDb).</summary>
+        public DataTable GetData()
+        {
+            DbProviderFactory factory = null;
+            if (ConfigurationManager.GetSection("system.data") is DataSet config)
+                foreach (DataRow row in config.Tables["DbProviderFactories"].Rows)
+                    if ((string)row["InvariantName"] == ProviderName) factory = DbProviderFactories.GetFactory(row);
+            factory = factory ?? DbProviderFactories.GetFactory(ProviderName);
+            using (DbConnection connection = factory.CreateConnection())
+            using (DbDataAdapter adapter = factory.CreateDataAdapter())
+            {
+                connection.ConnectionString = ConnectionString;
+                adapter.SelectCommand = connection.CreateCommand();
+                adapter.SelectCommand.CommandText = SelectCommand;
+                var table = new DataTable();
+                adapter.Fill(table);
+                return table;
+            }
+        }
     }
 
     public class ReportItemCollection : List<ReportItemBase> { }
@@ -235,14 +264,97 @@ namespace Telerik.Reporting
 
 namespace Telerik.ReportViewer.WebForms
 {
-    /// <summary>Shows a report on a page.</summary>
+    using Telerik.Reporting;
+
+    /// <summary>Shows a report on a page: its data is read when the page renders, all on one page.</summary>
     public class ReportViewer : WebControl
     {
-        public Telerik.Reporting.IReportDocument Report { get; set; }
+        public IReportDocument Report { get; set; }
 
         protected override void RenderContents(HtmlTextWriter writer)
         {
-            if (Report != null) writer.WriteEncodedText(Report.Name ?? Report.GetType().Name);
+            var report = Report as Report;
+            if (report == null) return;
+            DataTable data = ((SqlDataSource)report.DataSource).GetData();
+            int columns = report.Items.OfType<DetailSection>().Select(d => d.Items.Count).DefaultIfEmpty(1).Max();
+            writer.AddAttribute(HtmlTextWriterAttribute.Class, "report");
+            writer.RenderBeginTag(HtmlTextWriterTag.Table);
+            foreach (ReportSectionBase section in report.Items.OfType<PageHeaderSection>())
+                RenderSection(writer, section, null, columns, "th");
+            foreach (ReportSectionBase section in report.Items.OfType<DetailSection>())
+                foreach (DataRow row in data.Rows)
+                    RenderSection(writer, section, row, columns, "td");
+            foreach (ReportSectionBase section in report.Items.OfType<PageFooterSection>())
+                RenderSection(writer, section, null, columns, "td");
+            writer.RenderEndTag();
+        }
+
+        /// <summary>A table row for the items of the section at each height, left to right.</summary>
+        void RenderSection(HtmlTextWriter writer, ReportSectionBase section, DataRow row, int columns, string cell)
+        {
+            foreach (var line in section.Items.OfType<ReportItem>().Where(i => i.Visible).GroupBy(i => i.Location.Y.Value).OrderBy(g => g.Key))
+            {
+                writer.AddAttribute(HtmlTextWriterAttribute.Class, section.Name);
+                writer.RenderBeginTag(HtmlTextWriterTag.Tr);
+                List<ReportItem> items = line.OrderBy(i => i.Location.X.Value).ToList();
+                foreach (ReportItem item in items)
+                {
+                    if (item == items.Last() && items.Count < columns) writer.AddAttribute(HtmlTextWriterAttribute.Colspan, (columns - items.Count + 1).ToString(CultureInfo.InvariantCulture));
+                    if (item.Style.TextAlign != Reporting.Drawing.HorizontalAlign.Left) writer.AddStyleAttribute(HtmlTextWriterStyle.TextAlign, item.Style.TextAlign.ToString().ToLowerInvariant());
+                    if (item.StyleName != null) writer.AddAttribute(HtmlTextWriterAttribute.Class, item.StyleName);
+                    writer.RenderBeginTag(cell);
+                    if (item is Chart chart) RenderChart(writer, chart);
+                    else if (item is Reporting.TextBox box) writer.WriteEncodedText(Evaluate(box.Value, row));
+                    writer.RenderEndTag();
+                }
+                writer.RenderEndTag();
+            }
+        }
+
+        /// <summary>A chart as the table of its data: a row for each group.</summary>
+        static void RenderChart(HtmlTextWriter writer, Chart chart)
+        {
+            DataTable data = ((SqlDataSource)chart.DataSource).GetData();
+            writer.AddAttribute(HtmlTextWriterAttribute.Class, "chart");
+            writer.RenderBeginTag(HtmlTextWriterTag.Table);
+            writer.RenderBeginTag(HtmlTextWriterTag.Tr);
+            foreach (DataColumn c in data.Columns)
+            {
+                writer.RenderBeginTag(HtmlTextWriterTag.Th);
+                writer.WriteEncodedText(c.ColumnName);
+                writer.RenderEndTag();
+            }
+            writer.RenderEndTag();
+            foreach (DataRow r in data.Rows)
+            {
+                writer.RenderBeginTag(HtmlTextWriterTag.Tr);
+                foreach (object v in r.ItemArray)
+                {
+                    writer.RenderBeginTag(HtmlTextWriterTag.Td);
+                    writer.WriteEncodedText(Convert.ToString(v, CultureInfo.CurrentCulture));
+                    writer.RenderEndTag();
+                }
+                writer.RenderEndTag();
+            }
+            writer.RenderEndTag();
+        }
+
+        /// <summary>The text of a value: as it is, or, after "=", its terms joined by "+" (all on page 1 of 1).</summary>
+        static string Evaluate(string value, DataRow row)
+        {
+            if (value == null || !value.StartsWith("=")) return value ?? "";
+            var text = new System.Text.StringBuilder();
+            foreach (System.Text.RegularExpressions.Match m in System.Text.RegularExpressions.Regex.Matches(value.Substring(1), @"\s*('(?:[^']|'')*'|[^+]+?)\s*(\+|$)"))
+            {
+                string term = m.Groups[1].Value;
+                if (term == "") continue;
+                if (term.StartsWith("'")) text.Append(term.Substring(1, term.Length - 2).Replace("''", "'"));
+                else if (term == "PageNumber" || term == "PageCount") text.Append(1);
+                else if (term == "Now()") text.Append(DateTime.Now);
+                else if (term.StartsWith("Fields.") && row != null) text.Append(Convert.ToString(row[term.Substring(7)], CultureInfo.CurrentCulture));
+                else throw new NotSupportedException("Report expression: " + term);
+            }
+            return text.ToString();
         }
     }
 }

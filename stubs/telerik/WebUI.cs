@@ -37,6 +37,8 @@ namespace Telerik.Web.UI
     {
         public string NavigateUrl { get { return (string)ViewState["NavigateUrl"] ?? ""; } set { ViewState["NavigateUrl"] = value; } }
         public string Target { get; set; }
+        /// <summary>A client function called with the button before it opens NavigateUrl.</summary>
+        public string OnClientClicking { get; set; }
         public ButtonToggleType ToggleType { get; set; }
         public RadButtonType ButtonType { get; set; }
         public bool Checked { get { return (bool?)ViewState["Checked"] ?? false; } set { ViewState["Checked"] = value; } }
@@ -71,7 +73,7 @@ namespace Telerik.Web.UI
             string url = ResolveClientUrl(NavigateUrl).Replace("'", "\\'");
             writer.AddAttribute(HtmlTextWriterAttribute.Type, "button");
             writer.AddAttribute(HtmlTextWriterAttribute.Value, Text);
-            writer.AddAttribute(HtmlTextWriterAttribute.Onclick, string.IsNullOrEmpty(Target) ? "location.href='" + url + "'" : "window.open('" + url + "','" + Target + "')");
+            writer.AddAttribute(HtmlTextWriterAttribute.Onclick, (string.IsNullOrEmpty(OnClientClicking) ? "" : OnClientClicking + "(this, null);") + (string.IsNullOrEmpty(Target) ? "location.href='" + url + "'" : "window.open('" + url + "','" + Target + "')"));
             writer.RenderBeginTag(HtmlTextWriterTag.Input);
             writer.RenderEndTag();
         }
@@ -126,6 +128,19 @@ namespace Telerik.Web.UI
         }
 
         public void RaisePostDataChangedEvent() { SelectedDateChanged?.Invoke(this, EventArgs.Empty); }
+
+        // The format the date was shown in reads it back when posted, before the page sets it again.
+        protected override object SaveViewState()
+        {
+            ViewState["DateFormat"] = DateInput.DateFormat;
+            return base.SaveViewState();
+        }
+
+        protected override void LoadViewState(object savedState)
+        {
+            base.LoadViewState(savedState);
+            DateInput.DateFormat = (string)ViewState["DateFormat"];
+        }
     }
 
     /// <summary>An item of a list control; Selected and Checked are kept by the item itself.</summary>
@@ -213,6 +228,7 @@ namespace Telerik.Web.UI
         }
 
         protected abstract void ApplyPosted();
+        protected virtual void LoadClientState(NameValueCollection postCollection) { }
 
         protected string AutoPostBackScript { get { return AutoPostBack ? Page.ClientScript.GetPostBackEventReference(this, "") : null; } }
 
@@ -221,6 +237,7 @@ namespace Telerik.Web.UI
             string before = SelectedValue;
             Posted = postCollection.GetValues(postDataKey) ?? new string[0];
             ApplyPosted();
+            LoadClientState(postCollection);
             return before != SelectedValue;
         }
 
@@ -303,12 +320,46 @@ namespace Telerik.Web.UI
 
     public class RadListBoxItemCollection : ItemCollection<RadListBoxItem> { }
 
-    /// <summary>A list of items to select or, with CheckBoxes, to check.</summary>
+    /// <summary>A list of items to select or, with CheckBoxes, to check. Its items are kept in the view state.
+    /// With AllowReorder the page's script may reorder the items and change their values in the hidden field
+    /// UniqueID_ClientState ("index:value" of each item, in the new order).</summary>
     public class RadListBox : ListControlBase<RadListBoxItem>
     {
         public bool CheckBoxes { get; set; }
+        public bool AllowReorder { get; set; }
         public int[] GetCheckedIndices() { return Items.Where(i => i.Checked).Select(i => i.Index).ToArray(); }
         public void Delete(RadListBoxItem item) { Items.Remove(item); }
+
+        protected override object SaveViewState()
+        {
+            ViewState["Items"] = Items.Select(i => new object[] { i.Text, i.Value, i.Checked, i.Selected, i.FromData,
+                i.Attributes.Keys.Cast<string>().SelectMany(k => new[] { k, i.Attributes[k] }).ToArray() }).ToArray();
+            return base.SaveViewState();
+        }
+
+        protected override void LoadViewState(object savedState)
+        {
+            base.LoadViewState(savedState);
+            if (!(ViewState["Items"] is object[] saved)) return;
+            Items.Clear();
+            foreach (object[] s in saved)
+            {
+                var item = new RadListBoxItem((string)s[0], (string)s[1]) { Checked = (bool)s[2], FromData = (bool)s[4] };
+                Items.Add(item);
+                item.Selected = (bool)s[3];
+                string[] a = (string[])s[5];
+                for (int k = 0; k < a.Length; k += 2) item.Attributes[a[k]] = a[k + 1];
+            }
+        }
+
+        protected override void LoadClientState(NameValueCollection postCollection)
+        {
+            string state = AllowReorder ? postCollection[UniqueID + "_ClientState"] : null;
+            if (string.IsNullOrEmpty(state)) return;
+            var order = state.Split(',').Select(p => p.Split(':')).Select(p => new { Item = Items[int.Parse(p[0], CultureInfo.InvariantCulture)], Value = p[1] }).ToList();
+            Items.Clear();
+            foreach (var o in order) { o.Item.Value = o.Value; Items.Add(o.Item); }
+        }
 
         protected override void ApplyPosted()
         {
@@ -319,6 +370,12 @@ namespace Telerik.Web.UI
             }
         }
 
+        // Items kept in the view state (a postback) are not bound again at load, so that added or removed
+        // items stay as they are; an explicit DataBind still binds.
+        bool keepItems;
+        protected override void OnLoad(EventArgs e) { keepItems = ViewState["Items"] != null; base.OnLoad(e); keepItems = false; }
+        protected override void PerformSelect() { if (keepItems) RequiresDataBinding = false; else base.PerformSelect(); }
+
         protected override HtmlTextWriterTag TagKey { get { return HtmlTextWriterTag.Div; } }
 
         protected override void RenderContents(HtmlTextWriter writer)
@@ -327,6 +384,14 @@ namespace Telerik.Web.UI
             writer.AddAttribute(HtmlTextWriterAttribute.Name, UniqueID);
             writer.RenderBeginTag(HtmlTextWriterTag.Input);
             writer.RenderEndTag();
+            if (AllowReorder)
+            {
+                writer.AddAttribute(HtmlTextWriterAttribute.Type, "hidden");
+                writer.AddAttribute(HtmlTextWriterAttribute.Name, UniqueID + "_ClientState");
+                writer.AddAttribute(HtmlTextWriterAttribute.Value, string.Join(",", Items.Select(i => i.Index + ":" + i.Value)));
+                writer.RenderBeginTag(HtmlTextWriterTag.Input);
+                writer.RenderEndTag();
+            }
             foreach (RadListBoxItem i in Items)
             {
                 writer.RenderBeginTag(HtmlTextWriterTag.Label);
@@ -360,7 +425,7 @@ namespace Telerik.Web.UI
 
     /// <summary>A row of tabs: links to their NavigateUrl, or postbacks that select the tab and the page view
     /// of the same index in the multi-page MultiPageID.</summary>
-    public class RadTabStrip : WebControl, IPostBackEventHandler
+    public class RadTabStrip : WebControl, IPostBackEventHandler, IPostBackDataHandler
     {
         readonly RadTabCollection tabs = new RadTabCollection();
 
@@ -392,6 +457,21 @@ namespace Telerik.Web.UI
             ViewState["SelectedIndex"] = SelectedIndex;
             return base.SaveViewState();
         }
+
+        protected override void OnInit(EventArgs e)
+        {
+            base.OnInit(e);
+            Page.RegisterRequiresPostBack(this);
+        }
+
+        /// <summary>The clicked tab is selected before the page loads, as with the client state of the tabs.</summary>
+        public bool LoadPostData(string postDataKey, NameValueCollection postCollection)
+        {
+            if (postCollection["__EVENTTARGET"] == UniqueID) SelectedIndex = int.Parse(postCollection["__EVENTARGUMENT"], CultureInfo.InvariantCulture);
+            return false;
+        }
+
+        public void RaisePostDataChangedEvent() { }
 
         public void RaisePostBackEvent(string eventArgument)
         {
