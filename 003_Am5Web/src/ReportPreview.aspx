@@ -11,7 +11,7 @@
         table.report th.Title { font-size: 20px; }
         table.report th.Caption { background: #ddd; border-bottom: 1px solid #999; }
         table.report tr.detail td { border-bottom: 1px solid #ddd; }
-        table.report tr.pageFooter td { padding-top: 12px; }
+        table.report tr.pageFooter > td { padding-top: 12px; }
         table.chart th, table.chart td { border: 1px solid #ccc; padding: 2px 8px; }
     </style>
 </head>
