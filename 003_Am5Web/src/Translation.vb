@@ -29,6 +29,7 @@ Public Class Translation
                 If (rd.Read()) Then
                     prvLanguage = CStr(rd("Lang"))
                 End If
+                rd.Close()
             End If
             GetString("testValue", "Field")
             connected = True
@@ -144,6 +145,7 @@ Public Class Translation
             item = Replace(item, "<AppName>", prvApplicationName, 1, -1, CompareMethod.Text)
             result = item
         End If
+        rd.Close()
         Return result
 
     End Function

@@ -128,3 +128,15 @@ INSERT INTO Employee VALUES
  (4, 'GREEN', 'Ann', 'V001', 0, NULL, NULL, NULL, 0, '', 1);
 INSERT INTO EmpAccessGroup VALUES (1, 1), (2, 2), (3, 3), (4, 2);
 INSERT INTO Badge VALUES (1, '00112233', 1, 1), (2, '00445566', 2, 1), (3, '00A1B2C3', NULL, 1), (4, '00D4E5F6', NULL, 1);
+
+-- Cardholders and manual actions: more cardholders (two pages of the list for admin) and viewer / viewer,
+-- who has the cardholders read-only and the actions and processes, not the relays.
+INSERT INTO Employee VALUES
+ (5, 'BLACK', 'Ed', 'E003', 1, 1, NULL, NULL, 1, '', 1), (6, 'KING', 'Lea', 'E004', 1, 2, NULL, NULL, 1, '', 1),
+ (7, 'LANE', 'Max', 'E005', 1, 2, NULL, NULL, 1, '', 1), (8, 'MOORE', 'Ida', 'E006', 1, 1, NULL, NULL, 1, '', 1),
+ (9, 'NASH', 'Roy', 'E007', 1, 2, NULL, NULL, 1, '', 1), (10, 'PRICE', 'Amy', 'E008', 1, 1, NULL, NULL, 1, '', 1),
+ (11, 'REED', 'Sam', 'E009', 1, 2, NULL, NULL, 1, '', 1), (12, 'STONE', 'Zoe', 'E010', 1, 1, NULL, NULL, 1, '', 1);
+INSERT INTO AUTLVL VALUES (3, 'Viewer', 0);
+INSERT INTO AUTSCN VALUES (3, 11, 2), (3, 70, 0), (3, 88, 1), (3, 95, 0);
+INSERT INTO [user] VALUES (3, 'viewer', 'D35CA5051B82FFC326A3B0B6574A9A3161DEE16B9478A199EE39CD803CE5B799', 3);
+INSERT INTO userSOC VALUES (3, 1, 1);
