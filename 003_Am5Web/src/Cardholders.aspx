@@ -20,7 +20,7 @@
         <MasterTableView DataKeyNames="isID" AutoGenerateColumns="false" CommandItemDisplay="Top" NoMasterRecordsText="No cardholders to display.">
             <CommandItemTemplate>
                 <div class="toolbar">
-                    <telerik:RadTextBox ID="filterTxt" runat="server" EmptyMessage="Search a cardholder" onkeyup="filterKeyUp(this)" />
+                    <telerik:RadTextBox ID="filterTxt" runat="server" EmptyMessage="Search a cardholder" onkeyup="filterKeyUp(this)" onkeydown="return event.keyCode != 13;" />
                     <telerik:RadComboBox ID="filterCombo" runat="server" Visible="false" />
                     <telerik:RadButton ID="btnNew" runat="server" Text="New" CommandName="InitInsert" />
                     <telerik:RadButton ID="btnEdit" runat="server" Text="Edit" CommandName="EditSelected" />

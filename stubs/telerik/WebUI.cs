@@ -450,11 +450,15 @@ namespace Telerik.Web.UI
         {
             base.LoadViewState(savedState);
             if (ViewState["SelectedIndex"] != null) SelectedIndex = (int)ViewState["SelectedIndex"];
+            // The tabs' texts and visibility, as the page set them, are kept across postbacks.
+            if (ViewState["Tabs"] is object[] saved)
+                for (int i = 0; i < saved.Length && i < tabs.Count; i++) { tabs[i].Text = (string)((object[])saved[i])[0]; tabs[i].Visible = (bool)((object[])saved[i])[1]; }
         }
 
         protected override object SaveViewState()
         {
             ViewState["SelectedIndex"] = SelectedIndex;
+            ViewState["Tabs"] = tabs.Select(t => (object)new object[] { t.Text, t.Visible }).ToArray();
             return base.SaveViewState();
         }
 
