@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
-# Serves Am5Web on 127.0.0.1 (port 8083 by default): fastcgi-mono-server4 (Mono's ASP.NET) behind an nginx
-# of its own, whose configuration and files live in a new temporary folder (the system nginx is untouched).
+# Serves Am5Web on 127.0.0.1 (port 8083 by default) through ../serve.sh (fastcgi-mono-server4 behind an
+# nginx of its own).
 # Makes the database src/App_Data/am5.db anew from src/App_Data/am5.sql, naming this machine as the PC
 # that runs the web application. Usage: ./start.sh [port]. Build first: make.
 # Runs until stopped (Ctrl+C or SIGTERM), then stops both servers.
@@ -17,59 +17,4 @@ sqlite3 "$root/App_Data/am5.db" "UPDATE PC SET PC_Name = '$(uname -n)' WHERE ID 
 # Mono's ASP.NET compiles the Visual Basic pages with vbnc: the stand-in in stubs/vbnc.
 export PATH="$here/../stubs/vbnc:$PATH"
 
-run="$(mktemp -d "${TMPDIR:-/tmp}/Am5Web.XXXXXX")"
-user=""
-[ "$(id -u)" = 0 ] && user="user root;"
-cat > "$run/nginx.conf" <<CONF
-$user
-daemon off;
-worker_processes 1;
-pid $run/nginx.pid;
-error_log $run/error.log;
-events { worker_connections 64; }
-http {
-    access_log off;
-    client_body_temp_path $run/body;
-    fastcgi_temp_path $run/fastcgi;
-    proxy_temp_path $run/proxy;
-    uwsgi_temp_path $run/uwsgi;
-    scgi_temp_path $run/scgi;
-    server {
-        listen 127.0.0.1:$port;
-        root $root;
-        location / {
-            fastcgi_pass unix:$run/fcgi.sock;
-            fastcgi_param QUERY_STRING \$query_string;
-            fastcgi_param REQUEST_METHOD \$request_method;
-            fastcgi_param CONTENT_TYPE \$content_type;
-            fastcgi_param CONTENT_LENGTH \$content_length;
-            fastcgi_param SCRIPT_NAME \$fastcgi_script_name;
-            fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
-            fastcgi_param PATH_INFO "";
-            fastcgi_param REQUEST_URI \$request_uri;
-            fastcgi_param DOCUMENT_URI \$document_uri;
-            fastcgi_param DOCUMENT_ROOT \$document_root;
-            fastcgi_param SERVER_PROTOCOL \$server_protocol;
-            fastcgi_param GATEWAY_INTERFACE CGI/1.1;
-            fastcgi_param SERVER_SOFTWARE nginx/\$nginx_version;
-            fastcgi_param REMOTE_ADDR \$remote_addr;
-            fastcgi_param REMOTE_PORT \$remote_port;
-            fastcgi_param SERVER_ADDR \$server_addr;
-            fastcgi_param SERVER_PORT \$server_port;
-            fastcgi_param SERVER_NAME \$server_name;
-            fastcgi_param HTTP_AUTHORIZATION \$http_authorization;
-        }
-    }
-}
-CONF
-
-pids=""
-cleanup() { [ -z "$pids" ] || kill $pids 2>/dev/null || true; wait 2>/dev/null || true; rm -rf "$run"; }
-trap cleanup EXIT
-trap 'exit 143' INT TERM
-fastcgi-mono-server4 /applications=/:"$root" /socket=unix:"$run/fcgi.sock" /printlog=false &
-pids="$!"
-nginx -p "$run" -c "$run/nginx.conf" &
-pids="$pids $!"
-echo "Am5Web: http://127.0.0.1:$port/Login.aspx (server files in $run)"
-wait -n
+exec "$here/../serve.sh" Am5Web "$root" "$port"
