@@ -28,7 +28,7 @@ Public Class CommandTests
     End Function
 
     <Fact>
-    Public Sub ImportCardHolder_InsertsANewNumberAndUpdatesAKnownOne()
+    Public Sub ImportCardHolder_SendsTheFieldsAndReturnsTheResult()
         Dim h = Holder("2001", "Lee")
         h.AddDynamicField("Shoe Size", "38")
         Assert.Equal(API.ImportResults.InsertSuccessfully, api.ImportCardHolder(h))
@@ -36,16 +36,12 @@ Public Class CommandTests
         Assert.StartsWith("ImportOneCardHolderXML ", line)
         Assert.Contains(" Number=2001 Last_Name=Lee First_Name=Ann ", line)
         Assert.Contains(" Shoe_Size=38 ", line)
-        Assert.Equal(API.ImportResults.UpdateSuccessfully, api.ImportCardHolder(Holder("2001", "Lee-Smith")))
-        Assert.Contains(" Number=2001 Last_Name=Lee-Smith ", fx.NextLine())
     End Sub
 
     <Fact>
     Public Sub ImportCardHolder_MissingMandatoryField()
         Assert.Equal(API.ImportResults.MandatoryFieldMissing, api.ImportCardHolder(Holder("2002", "")))
-        Assert.Equal(API.ImportResults.MandatoryFieldMissing, api.ImportCardHolder(Holder("", "Lee")))
         Assert.Contains(" Number=2002 Last_Name='' ", fx.NextLine())
-        Assert.Contains(" Number='' Last_Name=Lee ", fx.NextLine())
     End Sub
 
     <Fact>

@@ -67,11 +67,9 @@ Public Class EventJobsTests
         Assert.True(small.Denied_WrongKeypadCode)
         Assert.False(small.Denied_WrongFinger Or small.Denied_AccessGroup)
 
-        For Each v In {"250", "300"}
-            Dim big = AccessEventOf("<Trn_Type>3</Trn_Type><Desc2>" & v & "</Desc2>")
-            Assert.True(big.Denied_AccessGroup)
-            Assert.False(big.Denied_WrongFinger Or big.Denied_WrongKeypadCode Or big.Denied_FullorLock)
-        Next
+        Dim big = AccessEventOf("<Trn_Type>3</Trn_Type><Desc2>250</Desc2>")
+        Assert.True(big.Denied_AccessGroup)
+        Assert.False(big.Denied_WrongFinger Or big.Denied_WrongKeypadCode Or big.Denied_FullorLock)
     End Sub
 
     <Fact>

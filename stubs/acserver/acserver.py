@@ -38,8 +38,8 @@ spread.SP_receive.argtypes = [ctypes.c_int, ctypes.POINTER(ctypes.c_int), ctypes
                               ctypes.POINTER(ctypes.c_int), ctypes.c_int, ctypes.c_char_p]
 
 with open(os.path.join(HERE, "controllers.csv"), newline="") as f:
-    controllers = {row["CtrID"]: row for row in csv.DictReader(f)}
-cardholders = {}  # Number -> fields of the last import
+    controllers = {row["CtrID"]: row for row in csv.DictReader(l for l in f if not l.startswith("#"))}
+cardholders = set()  # Numbers imported so far
 polling = False
 mbox = ctypes.c_int()
 
@@ -74,7 +74,7 @@ def answer(cmd, query):
         if not number or not query.findtext("Last_Name", "").strip():
             return str(MANDATORY_FIELD_MISSING)
         known = number in cardholders
-        cardholders[number] = {e.tag: e.text or "" for e in query}
+        cardholders.add(number)
         return str(UPDATE_SUCCESSFULLY if known else INSERT_SUCCESSFULLY)
     columns = {"GetHardwareVersion": "HardwareVersion", "GetFirmareVersion": "FirmwareVersion",
                "GetDigitalInputStatus": "DigitalInputStatus", "GetMemoryOccupation": "MemoryOccupation"}
