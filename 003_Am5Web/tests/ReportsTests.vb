@@ -1,4 +1,3 @@
-Imports System.Diagnostics
 Imports System.Globalization
 Imports System.Net
 Imports System.Reflection
@@ -13,10 +12,7 @@ Public Class ReportsTests
 
     ''' <summary>The date of a seeded log record, as the served database holds it.</summary>
     Private Shared Function LogDate(ByVal id As Integer) As DateTime
-        Dim p = Process.Start(New ProcessStartInfo("sqlite3", """" & Path.Combine(ServedApp.PartDir, "src", "App_Data", "am5.db") & """ ""SELECT Date FROM LOG WHERE ID=" & id & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim text = p.StandardOutput.ReadToEnd().Trim()
-        p.WaitForExit()
-        Return DateTime.ParseExact(text, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+        Return DateTime.ParseExact(CardholdersTests.Sql("SELECT Date FROM LOG WHERE ID=" & id & ";")(0), "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
     End Function
 
     Private Shared Function Shown(ByVal d As DateTime) As String

@@ -18,18 +18,16 @@ using System.Web.UI.WebControls;
 
 namespace Telerik.Reporting.Drawing
 {
-    public enum HorizontalAlign { Left, Center, Right, Justify }
-    public enum VerticalAlign { Top, Middle, Bottom }
-    public enum BorderType { None, Solid, Dashed, Dotted, Double }
+    public enum HorizontalAlign { Left, Center, Right }
+    public enum VerticalAlign { Top, Middle }
+    public enum BorderType { None, Solid, Double }
 
     public struct Unit
     {
         public double Value; public string Type;
         public Unit(double value, string type) { Value = value; Type = type; }
         public static Unit Cm(double value) { return new Unit(value, "cm"); }
-        public static Unit Inch(double value) { return new Unit(value, "in"); }
         public static Unit Point(double value) { return new Unit(value, "pt"); }
-        public static Unit Pixel(double value) { return new Unit(value, "px"); }
         public override string ToString() { return Value.ToString(System.Globalization.CultureInfo.InvariantCulture) + Type; }
     }
 
@@ -47,11 +45,7 @@ namespace Telerik.Reporting.Drawing
 
     public class BorderTypes
     {
-        public BorderType Default { get; set; }
-        public BorderType Top { get; set; }
         public BorderType Bottom { get; set; }
-        public BorderType Left { get; set; }
-        public BorderType Right { get; set; }
     }
 
     public class Font
@@ -95,7 +89,7 @@ namespace Telerik.Reporting.Drawing
 
 namespace Telerik.Reporting.Charting.Styles
 {
-    public enum FillType { Solid, Gradient, Hatch, Image, ComplexGradient }
+    public enum FillType { Solid }
 }
 
 namespace Telerik.Reporting.Charting
@@ -199,14 +193,12 @@ namespace Telerik.Reporting
     {
         public PointU Location { get; set; }
         public SizeU Size { get; set; }
-        public bool Visible { get; set; } = true;
     }
 
     public class TextBox : ReportItem
     {
         public string Value { get; set; }
         public bool CanGrow { get; set; }
-        public bool CanShrink { get; set; }
     }
 
     public class Chart : ReportItem
@@ -229,8 +221,6 @@ namespace Telerik.Reporting
 
     public class PageHeaderSection : ReportSectionBase { }
     public class PageFooterSection : ReportSectionBase { }
-    public class ReportHeaderSection : ReportSectionBase { }
-    public class ReportFooterSection : ReportSectionBase { }
     public class DetailSection : ReportSectionBase { }
 
     public class MarginsU
@@ -292,7 +282,7 @@ namespace Telerik.ReportViewer.WebForms
         /// <summary>A table row for the items of the section at each height, left to right.</summary>
         void RenderSection(HtmlTextWriter writer, ReportSectionBase section, DataRow row, int columns, string cell)
         {
-            foreach (var line in section.Items.OfType<ReportItem>().Where(i => i.Visible).GroupBy(i => i.Location.Y.Value).OrderBy(g => g.Key))
+            foreach (var line in section.Items.OfType<ReportItem>().GroupBy(i => i.Location.Y.Value).OrderBy(g => g.Key))
             {
                 writer.AddAttribute(HtmlTextWriterAttribute.Class, section.Name);
                 writer.RenderBeginTag(HtmlTextWriterTag.Tr);

@@ -17,8 +17,8 @@ namespace Telerik.Web.UI
 {
     public class RadScriptManager : ScriptManager { }
     public class RadStyleSheetManager : Control { }
-    public class RadSkinManager : Control { public string Skin { get; set; } }
-    public class RadFormDecorator : Control { public string DecoratedControls { get; set; } public string Skin { get; set; } }
+    public class RadSkinManager : Control { }
+    public class RadFormDecorator : Control { }
     public class RadCodeBlock : PlaceHolder { }
     public class RadAjaxPanel : Panel { public string LoadingPanelID { get; set; } }
 
@@ -28,8 +28,7 @@ namespace Telerik.Web.UI
         protected override void Render(HtmlTextWriter writer) { }
     }
 
-    public enum ButtonToggleType { None, CheckBox, ToggleButton, Radio }
-    public enum RadButtonType { StandardButton, LinkButton, SkinnedButton, ToggleButton }
+    public enum ButtonToggleType { None, CheckBox }
 
     /// <summary>A button; with NavigateUrl it opens the address, with ToggleType CheckBox it is a check box
     /// whose clicks post back and raise CheckedChanged.</summary>
@@ -40,7 +39,6 @@ namespace Telerik.Web.UI
         /// <summary>A client function called with the button before it opens NavigateUrl.</summary>
         public string OnClientClicking { get; set; }
         public ButtonToggleType ToggleType { get; set; }
-        public RadButtonType ButtonType { get; set; }
         public bool Checked { get { return (bool?)ViewState["Checked"] ?? false; } set { ViewState["Checked"] = value; } }
         public event EventHandler CheckedChanged;
 
@@ -102,7 +100,6 @@ namespace Telerik.Web.UI
     {
         public DateInputSettings DateInput { get; } = new DateInputSettings();
         public DateTime? SelectedDate { get { return (DateTime?)ViewState["SelectedDate"]; } set { ViewState["SelectedDate"] = value; } }
-        public event EventHandler SelectedDateChanged;
 
         string Format { get { return DateInput.DateFormat ?? CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern + " " + CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern; } }
 
@@ -122,12 +119,11 @@ namespace Telerik.Web.UI
             DateTime d;
             DateTime? value = null;
             if (DateTime.TryParseExact(text, Format, CultureInfo.CurrentCulture, DateTimeStyles.None, out d) || DateTime.TryParse(text, out d)) value = d;
-            if (value == SelectedDate) return false;
             SelectedDate = value;
-            return true;
+            return false;
         }
 
-        public void RaisePostDataChangedEvent() { SelectedDateChanged?.Invoke(this, EventArgs.Empty); }
+        public void RaisePostDataChangedEvent() { }
 
         // The format the date was shown in reads it back when posted, before the page sets it again.
         protected override object SaveViewState()
@@ -170,9 +166,8 @@ namespace Telerik.Web.UI
 
     public class ItemCollection<T> : Collection<T>, IItemOwner where T : ControlItem
     {
-        internal bool Multiple;
         protected override void InsertItem(int index, T item) { item.Owner = this; base.InsertItem(index, item); }
-        public void ClearSelection() { if (!Multiple) foreach (T i in this) i.Selected = false; }
+        public void ClearSelection() { foreach (T i in this) i.Selected = false; }
         public T FindItemByText(string text) { return this.FirstOrDefault(i => i.Text == text); }
         public T FindItemByValue(string value) { return this.FirstOrDefault(i => (i.Value ?? i.Text) == value); }
     }
@@ -190,7 +185,6 @@ namespace Telerik.Web.UI
         public string DataValueField { get; set; }
         public bool AppendDataBoundItems { get; set; }
         public bool AutoPostBack { get; set; }
-        public event EventHandler SelectedIndexChanged;
 
         public T SelectedItem { get { return items.FirstOrDefault(i => i.Selected); } }
         public int SelectedIndex
@@ -204,7 +198,6 @@ namespace Telerik.Web.UI
             set { T i = items.FindItemByValue(value); if (i != null) i.Selected = true; }
         }
         public T FindItemByText(string text) { return items.FindItemByText(text); }
-        public T FindItemByValue(string value) { return items.FindItemByValue(value); }
         public int FindItemIndexByText(string text) { T i = FindItemByText(text); return i == null ? -1 : i.Index; }
 
         protected override void OnLoad(EventArgs e)
@@ -234,14 +227,13 @@ namespace Telerik.Web.UI
 
         public bool LoadPostData(string postDataKey, NameValueCollection postCollection)
         {
-            string before = SelectedValue;
             Posted = postCollection.GetValues(postDataKey) ?? new string[0];
             ApplyPosted();
             LoadClientState(postCollection);
-            return before != SelectedValue;
+            return false;
         }
 
-        public void RaisePostDataChangedEvent() { SelectedIndexChanged?.Invoke(this, EventArgs.Empty); }
+        public void RaisePostDataChangedEvent() { }
     }
 
     public class RadComboBoxItem : ControlItem
@@ -268,7 +260,7 @@ namespace Telerik.Web.UI
         {
             string v = Posted.FirstOrDefault() ?? "";
             SelectedIndex = -1;
-            RadComboBoxItem i = AllowCustomText ? FindItemByText(v) : FindItemByValue(v);
+            RadComboBoxItem i = AllowCustomText ? FindItemByText(v) : Items.FindItemByValue(v);
             if (i != null) i.Selected = true;
             Text = AllowCustomText ? v : i?.Text;
         }
@@ -417,12 +409,6 @@ namespace Telerik.Web.UI
 
     public class RadTabCollection : ItemCollection<RadTab> { }
 
-    public class RadTabStripEventArgs : EventArgs
-    {
-        public RadTab Tab { get; }
-        public RadTabStripEventArgs(RadTab tab) { Tab = tab; }
-    }
-
     /// <summary>A row of tabs: links to their NavigateUrl, or postbacks that select the tab and the page view
     /// of the same index in the multi-page MultiPageID.</summary>
     public class RadTabStrip : WebControl, IPostBackEventHandler, IPostBackDataHandler
@@ -432,7 +418,6 @@ namespace Telerik.Web.UI
         [PersistenceMode(PersistenceMode.InnerProperty)]
         public RadTabCollection Tabs { get { return tabs; } }
         public string MultiPageID { get; set; }
-        public event EventHandler<RadTabStripEventArgs> TabClick;
 
         public int SelectedIndex
         {
@@ -481,7 +466,6 @@ namespace Telerik.Web.UI
         {
             SelectedIndex = int.Parse(eventArgument, CultureInfo.InvariantCulture);
             if (!string.IsNullOrEmpty(MultiPageID) && NamingContainer.FindControl(MultiPageID) is RadMultiPage m) m.SelectedIndex = SelectedIndex;
-            TabClick?.Invoke(this, new RadTabStripEventArgs(SelectedTab));
         }
 
         protected override HtmlTextWriterTag TagKey { get { return HtmlTextWriterTag.Div; } }
