@@ -56,7 +56,6 @@ namespace UWS.Configuration
                 }
 
                 WebAppConfigEntry entry = new WebAppConfigEntry();
-                entry.ApplicationID = appID;
                 entry.ApplicationName = (string)app.Attribute("name");
                 entry.DefaultRedirectionUrl = (string)app.Attribute("defaultRedirectionUrl");
                 foreach (XElement listen in app.Elements("listen"))

@@ -6,7 +6,6 @@ namespace UWS.Configuration
     public enum ProcessIdentity
     {
         LocalSystem,
-        LocalService,
         NetworkService
     }
 }

@@ -11,11 +11,6 @@ namespace UWS.Configuration
         private readonly List<ListenAddress> listenAddresses = new List<ListenAddress>();
 
         /// <summary>
-        /// Gets or sets the application ID.
-        /// </summary>
-        public Guid ApplicationID { get; set; }
-
-        /// <summary>
         /// Gets or sets the application name.
         /// </summary>
         public string ApplicationName { get; set; }
