@@ -142,7 +142,6 @@ namespace Telerik.Web.UI
         public string CommandArgument { get; set; }
         public string Text { get; set; }
         public string ConfirmText { get; set; }
-        protected override string DefaultName { get { return CommandName + "Column"; } }
         internal override void InitializeCell(TableCell cell, GridItem item)
         {
             LinkButton b = new LinkButton { ID = UniqueName, Text = HttpUtility.HtmlEncode(Text ?? CommandName), CommandName = CommandName, CommandArgument = CommandArgument };
@@ -154,13 +153,11 @@ namespace Telerik.Web.UI
     public class GridEditCommandColumn : GridButtonColumn
     {
         public GridEditCommandColumn() { CommandName = "Edit"; }
-        protected override string DefaultName { get { return "EditCommandColumn"; } }
     }
 
     /// <summary>A check box in each row selecting it for EditSelected and DeleteSelected.</summary>
     public class GridClientSelectColumn : GridColumn
     {
-        protected override string DefaultName { get { return "ClientSelectColumn"; } }
         internal override void InitializeCell(TableCell cell, GridItem item)
         {
             cell.Text = "<input type=\"checkbox\" name=\"" + item.OwnerTableView.OwnerGrid.UniqueID + "$selected\" value=\"" + item.ItemIndex + "\"" + (item.Selected ? " checked=\"checked\"" : "") + " />";

@@ -243,8 +243,6 @@ namespace Telerik.Web.UI
         public RadComboBoxItem(string text, string value) { Text = text; Value = value; }
     }
 
-    public class RadComboBoxItemCollection : ItemCollection<RadComboBoxItem> { }
-
     /// <summary>A drop-down list; with AllowCustomText a text box offering the items, whose Text is what
     /// was typed.</summary>
     public class RadComboBox : ListControlBase<RadComboBoxItem>
@@ -309,8 +307,6 @@ namespace Telerik.Web.UI
         public RadListBoxItem(string text) { Text = text; }
         public RadListBoxItem(string text, string value) { Text = text; Value = value; }
     }
-
-    public class RadListBoxItemCollection : ItemCollection<RadListBoxItem> { }
 
     /// <summary>A list of items to select or, with CheckBoxes, to check. Its items are kept in the view state.
     /// With AllowReorder the page's script may reorder the items and change their values in the hidden field
