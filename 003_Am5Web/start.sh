@@ -12,7 +12,7 @@ root="$here/src"
 
 rm -f "$root/App_Data/am5.db"
 sqlite3 "$root/App_Data/am5.db" < "$root/App_Data/am5.sql"
-sqlite3 "$root/App_Data/am5.db" "UPDATE PC SET PC_Name = '$(uname -n)' WHERE ID = 1"
+sqlite3 "$root/App_Data/am5.db" ".parameter set @name '$(uname -n)'" "UPDATE PC SET PC_Name = @name WHERE ID = 1"
 
 # Mono's ASP.NET compiles the Visual Basic pages with vbnc: the stand-in in stubs/vbnc.
 export PATH="$here/../stubs/vbnc:$PATH"
