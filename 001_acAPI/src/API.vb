@@ -121,7 +121,9 @@ Public Class API
         Set(ByVal value As String)
             Try
                 ObjSpread.SpreadConfiguration = value
-                ' Setting the configuration reconnects at once with the new value.
+                ' Setting the configuration ends the running connection and its timer, then
+                ' reconnects at once with the new value.
+                ObjSpread.DesInit()
                 ObjSpread.StartConnect()
             Catch ex As Exception
                 RaiseEvent ExceptionHappen("API:DestinationPCName", ex)

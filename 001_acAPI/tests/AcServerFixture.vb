@@ -50,14 +50,6 @@ Public Class AcServerFixture
         Api = New acAPI.API
         Api.SpreadConfiguration = config
         Api.DestinationPCName = ServerGroup
-        ' API connects to the new daemon on a later poll: a command sent before then is lost.
-        For attempt = 1 To 20
-            Api.ExecuteProcess(0)
-            Dim line As String = Nothing
-            If lines.TryTake(line, 500) Then Exit For
-        Next
-        Thread.Sleep(500) ' a late answer to an earlier try
-        Clear()
     End Sub
 
     Private Shared Function FindStubs() As String

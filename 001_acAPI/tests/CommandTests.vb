@@ -167,4 +167,22 @@ Public Class CommandTests
         RemoveHandler api.ControllerCommunicationError, handler
         Assert.Equal("Controller 2 not answering", text)
     End Sub
+
+    <Fact>
+    Public Sub EventBurst_IsRaisedWholeAndInOrder()
+        ' The fixture set SpreadConfiguration: one timer polls the mailbox.
+        Dim got As New Concurrent.ConcurrentQueue(Of String)
+        Dim handler As API.TextForLogEventHandler = Sub(t) got.Enqueue(t)
+        AddHandler api.TextForLog, handler
+        For i = 1 To 200
+            fx.Type("MenuPrint st=" & i)
+        Next
+        Dim until = Now.AddSeconds(20)
+        While got.Count < 200 AndAlso Now < until
+            Thread.Sleep(100)
+        End While
+        Thread.Sleep(300)
+        RemoveHandler api.TextForLog, handler
+        Assert.Equal(Enumerable.Range(1, 200).Select(Function(i) CStr(i)), got)
+    End Sub
 End Class
