@@ -108,7 +108,7 @@ namespace UWSAppLocator.Tests
         [InlineData("/GoToApplication.aspx/00000000-0000-0000-0000-000000000000/", "has an invalid AppID = 00000000-0000-0000-0000-000000000000.")]
         [InlineData("/GoToApplication.aspx?appguid=" + UnknownApp, "AppID = " + UnknownApp + " is not registered within UWS")]
         [InlineData("/GoToApplication.aspx/" + NoEndpointApp, "application Sample App Without Endpoint, because it has no active endpoints.")]
-        [InlineData("/GoToApplication.aspx/" + MultiApp + ",9999/", "<li><a href='http://127.0.0.1:8080/multi/'>http://127.0.0.1:8080/multi/</a></li>\r\n<li><a href='http://127.0.0.1:8090/multi/'>")]
+        [InlineData("/GoToApplication.aspx/" + MultiApp + ",9999/", "Sample Multi Endpoint App has 2 active redirection URLs, but we cannot determine which one to use:<ul><li><a href='http://127.0.0.1:8080/multi/'>http://127.0.0.1:8080/multi/</a></li>\r\n<li><a href='http://127.0.0.1:8090/multi/'>")]
         public void GoToApplication_ShowsWhyItCannotRedirect(string request, string expectedMessage)
         {
             string html = Body(Servers.Get(Servers.LocatorPort, request));

@@ -91,7 +91,7 @@ namespace UWSAppLocator
             {
                 // More than one endpoint, but no default.
                 StringBuilder msg = new StringBuilder();
-                msg.AppendFormat(Resources.NotDefaultRedirectionUrl, HttpUtility.HtmlEncode(this.GetAppIDUIString(theAppID)), HttpUtility.HtmlEncode(this.Request.Url.Scheme), HttpUtility.HtmlEncode(this.Request.Url.Authority));
+                msg.AppendFormat(Resources.NotDefaultRedirectionUrl, HttpUtility.HtmlEncode(this.GetAppIDUIString(theAppID)), redirectUrls.Length, HttpUtility.HtmlEncode(this.Request.Url.Authority));
                 msg.Append("<ul>");
                 foreach (string otherUrl in redirectUrls)
                 {
