@@ -260,7 +260,7 @@ Public Class Global_asax
             End If
         ElseIf path.EndsWith("/Login.aspx", True, Nothing) Then
             Return
-        ElseIf path.EndsWith("/default.aspx") Then
+        ElseIf path.EndsWith("/default.aspx", True, Nothing) Then
             Response.Redirect("~/Home.aspx")
         ElseIf Session("user") IsNot Nothing Then
             Dim u As User = Session("user")

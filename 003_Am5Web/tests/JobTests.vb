@@ -34,6 +34,18 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub The_root_sends_a_visitor_to_login_and_a_signed_in_user_home()
+        Using b As New Browser()
+            Assert.Equal("/Home.aspx", Browser.Location(b.Get("/")))
+            Assert.Equal("/Login.aspx", Browser.Location(b.Get("/Home.aspx")))
+            b.Login("admin", "admin")
+            Assert.Equal("/Home.aspx", Browser.Location(b.Get("/")))
+            Assert.Equal("/Home.aspx", Browser.Location(b.Get("/Default.aspx")))
+            Assert.Contains("User: admin", Browser.Body(b.Get("/Home.aspx")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Login_past_the_web_clients_limit_shows_the_error_page()
         Dim seats As New List(Of Browser)
         Try

@@ -55,6 +55,12 @@ Public Class ReportsTests
             fields(C & "TopComboBox") = "1"
             b.PostBack("/Reports.aspx?action=showReport", page, "", fields)
             Assert.Equal(4, Cells(Browser.Body(b.Get("/ReportPreview.aspx?report=Report1")), "Data").Count)
+
+            ' "n percent" keeps the first n percent of the rows, rounded up: 2 of the 3.
+            fields(C & "TopComboBox") = "50 percent"
+            b.PostBack("/Reports.aspx?action=showReport", page, "", fields)
+            Assert.Equal({"Card read", "Enrolment reader", "00A1B2C3", "Card read", "Enrolment reader", "00D4E5F6"},
+                         Cells(Browser.Body(b.Get("/ReportPreview.aspx?report=Report1")), "Data").Where(Function(c, i) i Mod 4 <> 0))
         End Using
     End Sub
 

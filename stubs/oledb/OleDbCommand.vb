@@ -1,5 +1,6 @@
 ' Stands in for System.Data.OleDb.OleDbCommand (not implemented in Mono): runs the SQL on SQLite through
-' Mono.Data.Sqlite, rewriting only what SQLite lacks: "SELECT TOP n ..." becomes "SELECT ... LIMIT n".
+' Mono.Data.Sqlite, rewriting only what SQLite lacks: "SELECT TOP n ..." becomes "SELECT ... LIMIT n", and
+' "SELECT TOP n PERCENT ..." keeps the first n percent of the rows, rounded up.
 Imports System.Data.Common
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
@@ -9,6 +10,7 @@ Namespace Global.System.Data.OleDb
     Public Class OleDbCommand
         Inherits DbCommand
 
+        Private Shared ReadOnly topPercent As New Regex("^\s*SELECT\s+TOP\s+(\d+)\s+PERCENT\s+(.*?)\s*;?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         Private Shared ReadOnly topN As New Regex("^\s*SELECT\s+TOP\s+(\d+)\s+(.*?)\s*;?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         Private inner As New SqliteCommand()
         Private conn As OleDbConnection
@@ -24,6 +26,7 @@ Namespace Global.System.Data.OleDb
         Public Overrides Property CommandText() As String
 
         Private Shared Function ToSqlite(ByVal sql As String) As String
+            sql = topPercent.Replace(sql, "SELECT $2 LIMIT (SELECT (COUNT(*) * $1 + 99) / 100 FROM (SELECT $2))")
             Return topN.Replace(sql, "SELECT $2 LIMIT $1")
         End Function
 
