@@ -3,10 +3,13 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Net;
+using System.Runtime.Remoting.Channels;
+using System.Runtime.Remoting.Channels.Ipc;
 using System.Threading;
 using System.Xml.Linq;
 using ObnoRel.WebServer.Monitor;
 using UWS.Configuration;
+using UWS.LowPrivilegeUtilities;
 using Xunit;
 
 namespace ObnoRel.WebServer.Monitor.Tests
@@ -106,6 +109,35 @@ namespace ObnoRel.WebServer.Monitor.Tests
             AssertAppsAnswer();
             DateTime alive = client.LastTimePoolWasAlive;
             WaitFor(() => client.LastTimePoolWasAlive > alive);
+        }
+
+        [Fact]
+        public void StartsANetworkServicePoolsHostThroughTheLowPrivilegeService()
+        {
+            ProcessStartInfo start = new ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "lowpriv.exe"));
+            start.UseShellExecute = false;
+            start.RedirectStandardOutput = true;
+            using (Process service = Process.Start(start))
+            {
+                try
+                {
+                    Assert.StartsWith("lowpriv: serving", service.StandardOutput.ReadLine());
+                    // The client channel MonitorService registers at its start.
+                    MonitorService.lowPrivServiceIpcClientChannel = new IpcClientChannel(ProcessHelper.ServicePortName, new BinaryClientFormatterSinkProvider());
+                    ChannelServices.RegisterChannel(MonitorService.lowPrivServiceIpcClientChannel, false);
+                    HostProcessConfigEntry pool = Metabase.GetHostPools().Find(p => p.Identity == ProcessIdentity.NetworkService);
+                    AppPoolControllerClient client = new AppPoolControllerClient(pool, globalStop);
+                    client.StartMonitoring();
+                    Monitor(client);
+                    // The host is the service's child.
+                    Assert.Equal(service.Id.ToString(), File.ReadAllText("/proc/" + client.hostProcess.Id + "/stat").Split(' ')[3]);
+                    Assert.Equal("Monitored App Three", Get(8093, "/three/"));
+                }
+                finally
+                {
+                    service.Kill();
+                }
+            }
         }
 
         [Fact]
