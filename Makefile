@@ -3,5 +3,6 @@
 all:
 	@for d in stubs/*/; do if [ -f $$d/Makefile ]; then $(MAKE) -C $$d || exit 1; fi; done
 	dotnet build All.slnx
+# One test project at a time (-m:1): under load, acAPI's 100 ms Spread poll ticks overlap.
 test: all
-	xvfb-run -a dotnet test All.slnx --no-build
+	xvfb-run -a dotnet test All.slnx --no-build -m:1

@@ -109,7 +109,11 @@ Friend Class ComOper
 
                 Thread.Sleep(10)
 
-                strResult = SyncCol.Item(CStr(mySyncID))
+                ' syncGetResult replaces the entry on the polling thread: the lock keeps the
+                ' moment between its Remove and Add out of sight.
+                SyncLock SyncCol
+                    strResult = SyncCol.Item(CStr(mySyncID))
+                End SyncLock
             Loop Until (strResult <> "@@" Or Math.Abs(DateDiff("s", T, Now)) > IIf(BigTimeout, 45, 15))
             'No Property, just one
             SyncCol.Remove(CStr(mySyncID))
@@ -170,8 +174,10 @@ Friend Class ComOper
                 End Select
             Next
             'No Property, just one
-            SyncCol.Remove(CStr(mySyncID))
-            SyncCol.Add(AnswerStr, CStr(mySyncID))
+            SyncLock SyncCol
+                SyncCol.Remove(CStr(mySyncID))
+                SyncCol.Add(AnswerStr, CStr(mySyncID))
+            End SyncLock
 
         Catch ex As Exception
             RaiseEvent ExceptionHappen("ComOper:syncGetResult", ex)

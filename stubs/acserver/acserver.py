@@ -137,8 +137,9 @@ def main():
         sys.exit("SP_connect %s failed: %d" % (config, r))
     if spread.SP_join(mbox, group.encode()) != 0:
         sys.exit("SP_join %s failed" % group)
-    print("acserver joined %s on %s" % (group, config), flush=True)
-    threading.Thread(target=events_from_input, daemon=True).start()
+    # The daemon takes a connection's frames in order: the join holds once this comes back.
+    joined = "<joined/>"
+    send(group, joined)
 
     service, num_groups, mess_type, endian = ctypes.c_int(), ctypes.c_int(), ctypes.c_short(), ctypes.c_int()
     sender, groups = ctypes.create_string_buffer(33), ctypes.create_string_buffer(33)
@@ -148,6 +149,10 @@ def main():
                               ctypes.byref(mess_type), ctypes.byref(endian), MAX_MESSAGE, buf)
         if n < 0:
             sys.exit("SP_receive failed: %d" % n)
+        if buf.raw[:n] == joined.encode():
+            print("acserver joined %s on %s" % (group, config), flush=True)
+            threading.Thread(target=events_from_input, daemon=True).start()
+            continue
         try:
             handle(buf.raw[:n].decode("utf-8", errors="replace"))
         except ET.ParseError as e:
