@@ -57,6 +57,12 @@ Public Class Cardholders1
         End If
     End Sub
 
+    ' Level 2 of screen 11 is read-only: no cardholder is saved or deleted.
+    Private Function isReadOnly() As Boolean
+        Dim u As Am5Web.orm.User = Session.Item("user")
+        Return u.getAuthForScreen(11) = 2
+    End Function
+
     Private Sub lateTranslatePage()
         Dim t As Translation = Session.Item("Translation")
         Dim radItem As GridItem = RadGrid1.MasterTableView.GetItems(GridItemType.CommandItem)(0)
@@ -104,7 +110,7 @@ Public Class Cardholders1
     Protected Sub RadGrid1_UpdateCommand(ByVal source As Object, ByVal e As GridCommandEventArgs) Handles RadGrid1.UpdateCommand
         Dim form = CType(e.Item.FindControl("EditFormControl"), CardholdersEditForm)
         Dim u As orm.Cardholder = form.DataItem
-        Dim resSave As Boolean = u.save
+        Dim resSave As Boolean = Not isReadOnly() AndAlso u.save
         If resSave Then
             setMessage("Item sent to update")
             autoRefresh()
@@ -145,7 +151,7 @@ Public Class Cardholders1
         Dim u As orm.Cardholder
 
         u = orm.Cardholder.getByID(keyValue)
-        If u.delete() Then
+        If Not isReadOnly() AndAlso u.delete() Then
             setMessage("Item sent to be deleted")
             autoRefresh()
         Else
@@ -157,7 +163,7 @@ Public Class Cardholders1
     Protected Sub RadGrid1_InsertCommand(ByVal sender As Object, ByVal e As Telerik.Web.UI.GridCommandEventArgs) Handles RadGrid1.InsertCommand
         Dim form = CType(e.Item.FindControl("EditFormControl"), CardholdersEditForm)
         Dim u As orm.Cardholder = form.DataItem
-        Dim resSave As Boolean = u.save
+        Dim resSave As Boolean = Not isReadOnly() AndAlso u.save
 
         If resSave Then
             setMessage("Item sent to be inserted")

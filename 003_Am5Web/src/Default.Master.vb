@@ -25,6 +25,8 @@ Public Class _Default1
         Dim tab As RadTab
         Dim aut_intervention, aut_cardholder As Integer
         Dim user As orm.User = Session("user")
+        ' A visitor who is not signed in has no screen rights to apply.
+        If user Is Nothing Then Return
 
         Dim autReports As Integer = user.getAuthForScreen(95)
         If autReports = 0 Then

@@ -149,7 +149,7 @@ Public Class Global_asax
             ' Reuses the same INIFile, now loaded with data.udl.
             Dim provider As String = ini.GetValue("oledb", "Provider")
             If provider Is Nothing Then
-                setError(New Exception(trans.tr("no_key", "No entry for 'Provider' key in [oledb] section", "Web")), String.Format(trans.tr("conn_str_not_found", "Can't find the connection string in file ", "Web"), dataFile))
+                setError(New Exception(trans.tr("no_key", "No entry for 'Provider' key in [oledb] section", "Web")), String.Format(trans.tr("conn_str_not_found", "Can't find the connection string in file {0}", "Web"), dataFile))
                 Exit Try
             End If
 
@@ -193,7 +193,7 @@ Public Class Global_asax
             addWarning(ex, trans.tr("cannot_load_max_users", "Could not load max users from database ; defaulting to 3", "Web"))
             Application("max_users") = 3
         End Try
-        If Application("user_count") >= Application("max_users") Then
+        If Application("max_users") <> -1 AndAlso Application("user_count") >= Application("max_users") Then
             addWarning(Nothing, trans.tr("max_users_limit_reached", "Cannot log in ; Maximum users limit reached", "Web"))
         End If
     End Sub
@@ -353,7 +353,9 @@ Public Class Global_asax
 
         ' Logging in again in the same session first frees the previous seat.
         If Session("user") IsNot Nothing Then
+            Application.Lock()
             Application("user_count") = Application("user_count") - 1
+            Application.UnLock()
             ' disconnect any existing user 
             Session("user") = Nothing
         End If
@@ -365,16 +367,21 @@ Public Class Global_asax
         End If
         If u.checkPassword(password) Then
             Dim maxUsers, userCount
+            ' The count is read and raised under the application lock, so concurrent logins take
+            ' one seat each.
+            Application.Lock()
             maxUsers = Application("max_users")
             userCount = Application("user_count")
             ' A limit of -1 disables the check.
             If maxUsers <> -1 AndAlso userCount >= maxUsers Then
+                Application.UnLock()
                 Log.debug("Max " & Application("max_users").ToString & " can log in at the same time")
                 setError(Nothing, "Cannot log in ; Maximum users limit reached")
                 Response.Redirect("Error.aspx")
                 Return False
             End If
             Application("user_count") = userCount + 1
+            Application.UnLock()
 
             Log.debug(username & " just logged in; now " & Application("user_count").ToString & " are logged in")
 
@@ -459,7 +466,9 @@ Public Class Global_asax
 
         If Session("user") IsNot Nothing Then
             ' A session that ends while signed in frees its seat.
+            Application.Lock()
             Application("user_count") = Application("user_count") - 1
+            Application.UnLock()
         End If
         s = "session " & Session.SessionID.ToString & " ending; " & Application("user_count").ToString & " are still logged in"
         Log.debug(s)

@@ -106,7 +106,8 @@ Public Class ManualActions1
             Me.ExecuteProcessPageView.Visible = False
         End If
 
-        selectFirstVisibleTab()
+        ' Only the first load picks a tab; a postback keeps the user's.
+        If Not IsPostBack Then selectFirstVisibleTab()
     End Sub
 
     Private Sub selectFirstVisibleTab()

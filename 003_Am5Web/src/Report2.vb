@@ -133,7 +133,7 @@ Public Class Report2
         'TextBox9
         '
         Me.TextBox9.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(8.899999618530273R), Telerik.Reporting.Drawing.Unit.Cm(12.773740768432617R))
-        Me.TextBox9.Name = "TextBox3"
+        Me.TextBox9.Name = "TextBox9"
         Me.TextBox9.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(7.08104133605957R), Telerik.Reporting.Drawing.Unit.Cm(0.499799907207489R))
         Me.TextBox9.Style.TextAlign = Telerik.Reporting.Drawing.HorizontalAlign.Right
         Me.TextBox9.Value = "= 'Page ' + PageNumber + ' / ' + PageCount"

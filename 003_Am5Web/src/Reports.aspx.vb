@@ -121,12 +121,12 @@ Public Class Reports
             End If
         End If
 
-        ' The "where" entry, including the organisation filter, is stored only when at least one
-        ' date, source or event filter was added. With none of them, filters holds no "where" key.
+        ' The "where" entry always holds the organisation filter, followed by any date, source or
+        ' event filters.
         If whereList.Count > 0 Then
             whereString += " AND " & String.Join(" AND ", whereList.ToArray)
-            filters("where") = whereString
         End If
+        filters("where") = whereString
 
         ' Formazione della query completa
         If selectedValue = "Report2" Then

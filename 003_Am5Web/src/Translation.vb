@@ -24,12 +24,11 @@ Public Class Translation
             Me.isConnectionReady(False)
             If (prvLanguage = "") Then
                 ' Set default language reading the parameters table
-                Dim c As New OleDbCommand("SELECT Lang FROM [Parameters]", Me.conn)
-                Dim rd As OleDbDataReader = c.ExecuteReader()
-                If (rd.Read()) Then
-                    prvLanguage = CStr(rd("Lang"))
-                End If
-                rd.Close()
+                Using c As New OleDbCommand("SELECT Lang FROM [Parameters]", Me.conn), rd As OleDbDataReader = c.ExecuteReader()
+                    If (rd.Read()) Then
+                        prvLanguage = CStr(rd("Lang"))
+                    End If
+                End Using
             End If
             GetString("testValue", "Field")
             connected = True
@@ -122,7 +121,7 @@ Public Class Translation
                             , Optional ByVal table As String = "", Optional ByVal screen As String = "") As String
         If (Not isConnectionReady()) Then
             Log.err(Nothing, "Database connection not open, cannot translate " & FieldValue)
-            Return FieldValue
+            Return ""
         End If
         If (LCase(FieldName) <> "id") Then
             FieldValue = "'" & Replace(FieldValue, "'", "''") & "'"
@@ -135,17 +134,14 @@ Public Class Translation
             sql &= " and  screen='" & Replace(screen, "'", "''") & "'"
         End If
         Dim cmd As String = "Select caption from " & table & " where " & sql
-        Dim c As OleDbCommand = conn.CreateCommand
-        c.CommandText = cmd
-
         Dim result As String = ""
-        Dim rd As OleDbDataReader = c.ExecuteReader()
-        If rd.Read Then
-            Dim item As String = CStr(rd.Item("Caption"))
-            item = Replace(item, "<AppName>", prvApplicationName, 1, -1, CompareMethod.Text)
-            result = item
-        End If
-        rd.Close()
+        Using c As New OleDbCommand(cmd, conn), rd As OleDbDataReader = c.ExecuteReader()
+            If rd.Read Then
+                Dim item As String = CStr(rd.Item("Caption"))
+                item = Replace(item, "<AppName>", prvApplicationName, 1, -1, CompareMethod.Text)
+                result = item
+            End If
+        End Using
         Return result
 
     End Function

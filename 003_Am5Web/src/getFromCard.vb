@@ -115,8 +115,8 @@ Public Class getFromCard
         ' Long is not in the numeric list, so Int64 columns fall through to the last branch and
         ' come out as quoted strings.
         If Array.IndexOf(numeric, DataType) > -1 Then
-            ' Numbers are formatted by ToString under the current culture.
-            Return value.ToString()
+            ' Numbers are formatted in the invariant culture, with a point as JSON needs.
+            Return Convert.ToString(value, CultureInfo.InvariantCulture)
         End If
         If GetType(Boolean) Is DataType Then
             Return If(CBool(value), "true", "false")
@@ -128,9 +128,9 @@ Public Class getFromCard
             Dim isoDateFormat As String = format.ShortDatePattern & " " & format.ShortTimePattern
             Return """" & (CDate(value)).ToString(isoDateFormat) & """"
         End If
-        ' Backslashes are escaped first, so the backslashes added for newlines and quotes are not
-        ' doubled. Only Environment.NewLine is replaced; a lone CR or LF stays as it is.
-        Return """" & value.ToString().Replace("\", "\\").Replace(Environment.NewLine, "\n").Replace("""", "\""") & """"
+        ' Backslashes are escaped first, so the backslashes added for CR, LF, tabs and quotes are
+        ' not doubled.
+        Return """" & value.ToString().Replace("\", "\\").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t").Replace("""", "\""") & """"
     End Function
 End Class
 #End Region

@@ -167,6 +167,11 @@ Public Class CardholdersTests
             Dim edit = Browser.Body(b.PostBack(Page, html, Grid & "Item0$EditCommandColumn", New Dictionary(Of String, String)))
             Assert.Contains("Warning: Read-only mode", edit)
             Assert.DoesNotContain("OKButton", edit)
+            ' The form submitted all the same saves nothing.
+            Dim before = LastQueued()
+            Dim refused = Click(b, Page, edit, Grid & "EditForm$EditFormControl$OKButton", New Dictionary(Of String, String) From {{Grid & "EditForm$EditFormControl$txtFirstName", "Jo"}})
+            Assert.Equal("Error: item could not be updated", Message(refused))
+            Assert.Equal(before, LastQueued())
         End Using
     End Sub
 End Class

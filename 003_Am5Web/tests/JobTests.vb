@@ -69,6 +69,15 @@ Public Class JobTests
                 s.Dispose()
             Next
         End Try
+        ' -1 is no limit.
+        CardholdersTests.Sql("UPDATE PC SET Webclients = -1 WHERE ID = 1;")
+        Try
+            Using b As New Browser()
+                Assert.DoesNotContain("Maximum users limit reached", Browser.Body(b.Get("/Login.aspx")))
+            End Using
+        Finally
+            CardholdersTests.Sql("UPDATE PC SET Webclients = 3 WHERE ID = 1;")
+        End Try
     End Sub
 
     <Fact>

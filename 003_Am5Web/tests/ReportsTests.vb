@@ -80,6 +80,11 @@ Public Class ReportsTests
             Assert.Contains("<td>Card read</td><td>3</td>", report)
             Assert.Contains("<td>Access granted</td><td>1</td>", report)
             Assert.Contains("Page 1 / 1", report)
+            ' Without filters, still only the records of guard's organisations.
+            b.PostBack("/Reports.aspx?action=showReport", page, "", New Dictionary(Of String, String))
+            report = Browser.Body(b.Get("/ReportPreview.aspx?report=Report2"))
+            Assert.Contains("<td>Card read</td><td>3</td>", report)
+            Assert.DoesNotContain("Mains", report)
         End Using
     End Sub
 

@@ -12,11 +12,18 @@ Public Class SeedDb
     Public ReadOnly File As String = Path.Combine(Path.GetTempPath(), "am5-" & Guid.NewGuid().ToString("N") & ".db")
 
     Public Sub New()
-        Dim p = Process.Start(New ProcessStartInfo("sqlite3", """" & File & """") With {.UseShellExecute = False, .RedirectStandardInput = True})
-        p.StandardInput.Write(IO.File.ReadAllText(Path.Combine(ServedApp.PartDir, "src", "App_Data", "am5.sql")))
-        p.StandardInput.Close()
-        p.WaitForExit()
+        Run(IO.File.ReadAllText(Path.Combine(ServedApp.PartDir, "src", "App_Data", "am5.sql")))
     End Sub
+
+    ''' <summary>Runs SQL on the database with sqlite3; answers its errors.</summary>
+    Public Function Run(ByVal sql As String) As String
+        Dim p = Process.Start(New ProcessStartInfo("sqlite3", """" & File & """") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardError = True})
+        p.StandardInput.Write(sql)
+        p.StandardInput.Close()
+        Dim errors = p.StandardError.ReadToEnd()
+        p.WaitForExit()
+        Return errors
+    End Function
 
     Public Function NewTranslation() As Translation
         Dim t As New Translation("", "Access control")
@@ -57,6 +64,16 @@ Public Class TranslationTests
         Assert.Contains("""Show last""; Key: 'ShowLastLabel';Screen: 'Web'; fieldName: 'Field'", t._untranslated_cache)
         ' Without a database every text is its default.
         Assert.Equal("User:", New Translation("EN", "x").tr("lblLabels_0", "User:", "frmLogin"))
+    End Sub
+
+    <Fact>
+    Public Sub A_row_that_cannot_be_read_leaves_the_database_open_to_writes()
+        db.Run("INSERT INTO Multilang VALUES ('noCaption', 'Web', 'EN', NULL); INSERT INTO [user] VALUES (9, 'odd', '', 99999999999);")
+        Assert.Throws(Of InvalidCastException)(Function() db.NewTranslation().tr("noCaption", "x", "Web"))
+        Assert.Equal("", db.Run("UPDATE Parameters SET Lang = Lang;"))
+        orm.ORM.ConnectionString = "Provider=SQLite;Data Source=" & db.File
+        Assert.ThrowsAny(Of Exception)(Function() User.Select("odd"))
+        Assert.Equal("", db.Run("UPDATE Parameters SET Lang = Lang;"))
     End Sub
 End Class
 
@@ -100,9 +117,10 @@ Public Class LogRecordTests
     Public Sub Alarm_and_controller_lines_tell_their_source()
         Assert.Equal("2026-03-04 05:06  ** Start of alarm Desc on input  'From'    -  delayed", Line(10, 1, , , , "Bus2"))
         Assert.Equal("2026-03-04 05:06  Controller reset   'Desc'  on controller  'From'  ", Line(25))
-        ' Satellite alarm bits, weight 16 excepted; weight 8 alone is the loss of communication.
+        ' Satellite alarm bits, weight 16 excepted; weight 16 alone is the loss of communication.
         Assert.Equal("2026-03-04 05:06  Satellite alarm  'Desc'  tamper power failure (satellite) on controller  'From'  ", Line(33, 1, "19"))
-        Assert.Equal("2026-03-04 05:06  Satellite alarm  'Desc' communication lost  on controller  'From'  ", Line(33, 0, "8"))
+        Assert.Equal("2026-03-04 05:06  Satellite alarm  'Desc' communication lost  on controller  'From'  ", Line(33, 0, "16"))
+        Assert.Equal("2026-03-04 05:06  Satellite alarm  'Desc'  SatelliteAlarm8  on controller  'From'  ", Line(33, 0, "8"))
     End Sub
 
     <Fact>
@@ -156,6 +174,23 @@ Public Class SettingsTests
             IO.File.Delete(file)
         End Try
         Assert.Throws(Of FileNotFoundException)(Sub() ini.LoadFile(file))
+        ' A Nothing section name finds only an unnamed section.
+        Assert.Null(New INIFile() With {.Contents = "[a]" & vbCrLf & "k=1"}.GetValue(Nothing, "k"))
+    End Sub
+
+    <Fact>
+    Public Sub Card_readings_are_json_whatever_the_culture_and_the_text()
+        Dim dt As New DataTable()
+        dt.Columns.Add("Amount", GetType(Double))
+        dt.Columns.Add("Desc3", GetType(String))
+        dt.Rows.Add(1.5, "a" & vbTab & "b" & vbCrLf & "c" & vbLf & "d")
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("fr-FR")
+        Try
+            Assert.Equal("[{""Amount"":1.5,""Desc3"":""a\tb\r\nc\nd""}]", getFromCard.FromDataTable(dt))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>

@@ -161,9 +161,9 @@ Public Class LogRecord
                             AlarmText = AlarmText & " " & GetString("SatelliteAlarm" & 2 ^ n, , , )
                         End If
                     Next
-                    ' When the reversed string is exactly "00010000", the bit texts are replaced
-                    ' by the SatelliteAlarm0 text.
-                    If Mid$(Byte2, 1, 8) = "00010000" Then AlarmText = GetString("SatelliteAlarm0", , , )
+                    ' When the value is exactly 16 (reversed string "00001000"), the bit texts are
+                    ' replaced by the SatelliteAlarm0 text.
+                    If Mid$(Byte2, 1, 8) = "00001000" Then AlarmText = GetString("SatelliteAlarm0", , , )
                     ligne = ligne & GetString(Trn_Type, "Log_Events", , ) & "  '" & Desc3 & "' " & AlarmText & " " & _
                             IIf(Desc1 = 0, "", GetString("SatAlarmType" & Desc1, , , )) & " " & _
                             GetString("FromCtr", , , ) & "  '" & From_Name & "'  "

@@ -174,7 +174,7 @@ Public Class ORM
     Private Shared Function createCommand(ByRef sql As String) As OleDbCommand
         If (Not isConnectionReady()) Then
             Log.err(Nothing, "Database connection not open, cannot execute sql command: " & sql)
-            Return Nothing
+            Throw New InvalidOperationException("Database connection not open, cannot execute sql command: " & sql)
         End If
         Dim cmd As OleDbCommand = New OleDbCommand(sql, conn)
         lastSQL = sql
@@ -189,11 +189,14 @@ Public Class ORM
         SyncLock (lock)
             Dim rd As OleDbDataReader = query(sql)
             Dim ris As tp = Nothing
-            If (rd.Read()) Then
-                ris = New tp
-                fill(ris, rd)
-            End If
-            rd.Close()
+            Try
+                If (rd.Read()) Then
+                    ris = New tp
+                    fill(ris, rd)
+                End If
+            Finally
+                rd.Close()
+            End Try
 
             If (DEBUG_SQL) Then
                 Log.debug("SQL executed in " & DateTime.Now.Subtract(start).TotalMilliseconds.ToString & " ms", "")
@@ -208,14 +211,17 @@ Public Class ORM
         SyncLock (lock)
             Dim rd As OleDbDataReader = query(sql)
             Dim ris As New List(Of t)
-            If (rd.HasRows) Then
-                While rd.Read()
-                    Dim one As New t
-                    fill(one, rd)
-                    ris.Add(one)
-                End While
-            End If
-            rd.Close()
+            Try
+                If (rd.HasRows) Then
+                    While rd.Read()
+                        Dim one As New t
+                        fill(one, rd)
+                        ris.Add(one)
+                    End While
+                End If
+            Finally
+                rd.Close()
+            End Try
 
             If (DEBUG_SQL) Then
                 Log.debug("SQL executed in " & DateTime.Now.Subtract(start).TotalMilliseconds.ToString & " ms", "")
