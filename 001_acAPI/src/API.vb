@@ -2,7 +2,7 @@ Imports System.Xml
 
 ''' <summary>
 ''' Client facade: public calls catch every exception and report it through ExceptionHappen instead
-''' of throwing. Functions therefore return a default value on failure.
+''' of throwing. Functions therefore return a default value on failure (ImportCardHolder: UpdateFailed).
 ''' </summary>
 Public Class API
     Public Event ExceptionHappen(ByVal FunctionName As String, ByVal ex As Exception)
@@ -230,6 +230,8 @@ Public Class API
             Return CInt(result)
         Catch ex As Exception
             RaiseEvent ExceptionHappen("API:ImportCardHolder", ex)
+            ' No readable answer is a failure, not the default UpdateSuccessfully.
+            Return ImportResults.UpdateFailed
         End Try
     End Function
     Public Sub ChangeUserLogin(ByVal User As String, ByVal Password As String)

@@ -67,7 +67,8 @@ Friend Class Spread
     Public Const SPREAD_ACCEPT_SESSION As Int32 = 1
 
     Private isLocalhost As Boolean
-    Private r As Int32
+    ' One per thread: overlapping ticks run on different threads and keep their own result.
+    <ThreadStatic()> Private Shared r As Int32
 
     Private RecvBuf As New Collection
     Private ColSubnet As New Collection
@@ -124,6 +125,7 @@ Friend Class Spread
     Public Sub StartConnect()
         Try
             ' Connecting before the timer starts gives the first poll a mailbox.
+            duringDesinit = False
             JoinMailboxes()
             ' Set even when the connect failed; the timer still starts and reconnects on a closed
             ' or illegal session.
@@ -151,7 +153,12 @@ Friend Class Spread
             If r > 0 Then
                 Dim strMsg As String
                 Do
-                    strMsg = p_receive()
+                    ' Overlapping ticks take messages one at a time, so the parts of a fragmented
+                    ' message are joined in the order they arrive. The mailbox is polled again under
+                    ' the lock: another tick may have taken the message, and receiving would wait.
+                    SyncLock RecvBuf
+                        strMsg = If(SP_poll(mbox) > 0, p_receive(), "")
+                    End SyncLock
                     If strMsg = "" Then
                         Return
                     End If
@@ -183,7 +190,8 @@ Friend Class Spread
             Dim num_groups As Long
             Dim Message_Type As Integer
             Dim byteMess(140000) As Byte
-            Dim byteGroups(32) As Byte
+            ' Room for the names of both groups asked for (max_groups 2).
+            Dim byteGroups(2 * MAX_GROUP_NAME) As Byte
             Dim byteSender(32) As Byte
             Dim receivedMessage As String = ""
             Dim strMsg As String
@@ -240,6 +248,8 @@ Friend Class Spread
             ' A second call, or a call before StartConnect, returns here.
             If Not SpreadInit Then Return
             SpreadInit = False
+            ' A tick still running does not reconnect the mailbox closed here.
+            duringDesinit = True
             ' Native failures are swallowed so the timer is still disposed.
             Try
                 r = SP_leave(mbox, MY_JOIN_GROUP)
@@ -285,7 +295,7 @@ Friend Class Spread
 
         Catch ex As Exception
             RaiseEvent ExceptionHappen("Spread:myHttpSend", ex)
-            Return ""
+            Return Nothing
         End Try
 
     End Function
@@ -397,7 +407,8 @@ Friend Class Spread
             ' text and frees the key.
             If NumOfRequests = PacketId Then
                 returnMessage = ColMessage
-                RecvBuf.Remove(strPacketId)
+                ' A message of one part has no entry to free.
+                If PacketId > 1 Then RecvBuf.Remove(strPacketId)
             Else
                 ' Collection keys are unique and items cannot be replaced, so the shorter partial
                 ' text is removed before the longer one is added; part 1 has no entry yet.

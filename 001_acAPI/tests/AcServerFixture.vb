@@ -46,6 +46,9 @@ Public Class AcServerFixture
                                  End Sub)
         reader.IsBackground = True
         reader.Start()
+        ' The server reports each event it sends on standard error: read and dropped, so that it
+        ' never waits on a full pipe.
+        server.BeginErrorReadLine()
 
         Api = New acAPI.API
         Api.SpreadConfiguration = config

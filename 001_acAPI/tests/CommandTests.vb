@@ -45,6 +45,16 @@ Public Class CommandTests
     End Sub
 
     <Fact>
+    Public Sub ImportCardHolder_WithoutAnAnswerFails()
+        api.DestinationPCName = "NOSERVER"
+        Try
+            Assert.Equal(API.ImportResults.UpdateFailed, api.ImportCardHolder(Holder("2003", "Lee")))
+        Finally
+            api.DestinationPCName = AcServerFixture.ServerGroup
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ChangeUserLogin()
         api.ChangeUserLogin("operator", "secret")
         Assert.Equal("ChangeUserLogin CmdLine='/us=operator /pw=secret'", fx.NextLine())
@@ -168,22 +178,38 @@ Public Class CommandTests
         Assert.Equal("Controller 2 not answering", text)
     End Sub
 
-    <Fact>
-    Public Sub EventBurst_IsRaisedWhole()
-        ' The fixture set SpreadConfiguration: one timer polls the mailbox. Its ticks may
-        ' overlap, so the order within the burst is not compared.
+    ''' <summary>
+    ''' Types a MenuPrint event for each text into the server; answers the texts raised as TextForLog
+    ''' once all have come, or after 30 seconds.
+    ''' </summary>
+    Private Function Logged(ByVal texts As List(Of String)) As List(Of String)
         Dim got As New Concurrent.ConcurrentQueue(Of String)
         Dim handler As API.TextForLogEventHandler = Sub(t) got.Enqueue(t)
         AddHandler api.TextForLog, handler
-        For i = 1 To 200
-            fx.Type("MenuPrint st=" & i)
+        For Each t In texts
+            fx.Type("MenuPrint st=" & t)
         Next
-        Dim until = Now.AddSeconds(20)
-        While got.Count < 200 AndAlso Now < until
+        Dim until = Now.AddSeconds(30)
+        While got.Count < texts.Count AndAlso Now < until
             Thread.Sleep(100)
         End While
         Thread.Sleep(300)
         RemoveHandler api.TextForLog, handler
+        Return got.ToList()
+    End Function
+
+    <Fact>
+    Public Sub EventBurst_IsRaisedWhole()
+        ' The fixture set SpreadConfiguration: one timer polls the mailbox. Its ticks may
+        ' overlap, so the order within the burst is not compared.
+        Dim got = Logged(Enumerable.Range(1, 200).Select(Function(i) CStr(i)).ToList())
         Assert.Equal(Enumerable.Range(1, 200), got.Select(Function(t) CInt(t)).OrderBy(Function(n) n))
+    End Sub
+
+    <Fact>
+    Public Sub LongEvents_AreRaisedWholeThoughTicksOverlap()
+        ' Reading a long message keeps a tick busy past the next tick, which polls beside it.
+        Dim texts = Enumerable.Range(1, 10).Select(Function(n) n & New String("x"c, 20000)).ToList()
+        Assert.Equal(texts, Logged(texts).OrderBy(Function(t) CInt(t.TrimEnd("x"c))))
     End Sub
 End Class
