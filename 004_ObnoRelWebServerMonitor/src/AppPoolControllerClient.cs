@@ -245,6 +245,9 @@ namespace ObnoRel.WebServer.Monitor
 
                     } while (secondsElapsed < hostProcessTimeoutSec && WaitHandle.WaitAny(stopSignalList, 250
                         /* Wait a little in case the host is still initializing. Also, this is a loop.*/) == WaitHandle.WaitTimeout);
+                    // The retries ran out, or a stop signal ended them, without an answer.
+                    if (processEnv == null)
+                        throw new ApplicationException(string.Format("No answer from the host process within {0} seconds.", hostProcessTimeoutSec));
                 }
                 catch (Exception ex)
                 {
@@ -253,8 +256,8 @@ namespace ObnoRel.WebServer.Monitor
                         appPoolConfigData, hostClientRemotingChannel == null ? string.Empty : hostClientRemotingChannel.ChannelName, ex.GetBaseException().Message);
                     throw;
                 }
-                // processEnv is non-null here, because every failure inside the try rethrows and
-                // the loop only exits early through break after it is set.
+                // processEnv is non-null here: every failure inside the try rethrows, and the loop
+                // ends without an answer only to throw.
                 if (hostProcess == null) // This happens in the case where we reconnect to an abandoned host process
                 {
                     try
@@ -327,10 +330,18 @@ namespace ObnoRel.WebServer.Monitor
                         criticalFlag = true; // So if the other actions fail, the thread and process are terminated.
 
 
-                    // After a normal round, a heartbeat exception is not caught here. It leaves
-                    // the loop and ends the thread.
+                    // After a normal round, a heartbeat failure (already traced) is ignored: the
+                    // next round checks the host again.
                     if (!criticalFlag)
-                        CheckHostHeartbeat(false); // If the host process was *critically relaunched*, the thread will terminate even if monitoring fails.
+                    {
+                        try
+                        {
+                            CheckHostHeartbeat(false);
+                        }
+                        catch
+                        {
+                        }
+                    }
                     else
                     {
                         // After a relaunch, heartbeat failures are swallowed and criticalFlag
@@ -468,7 +479,7 @@ namespace ObnoRel.WebServer.Monitor
                         "{2}", defaultRegistrarPathSafely, cmdLineArgs, ex);
                     EventLog.WriteEntry("ObnoRel Web Server Monitoring Service", message, EventLogEntryType.Error);
                     Trace.TraceError(message);
-                    Environment.Exit(0);
+                    Environment.Exit(1);
                     return null;
                 }
             }
@@ -655,12 +666,14 @@ namespace ObnoRel.WebServer.Monitor
 
         public string GetHostProcessStatusUIText()
         {
-            // This reads hostProcess without the lock, so it can race with relaunch or recycle.
-            if (this.hostProcess == null)
+            // hostProcess is read once, without the lock: a relaunch, recycle or kill may replace it
+            // meanwhile.
+            Process process = this.hostProcess;
+            if (process == null)
                 return "[Process never seen running]";
-            if (this.hostProcess.HasExited)
-                return string.Format("Process ID={0}, Exited with code {1}", this.hostProcess.Id, this.hostProcess.ExitCode);
-            return string.Format("Running, process ID={0}", this.hostProcess.Id);
+            if (process.HasExited)
+                return string.Format("Process ID={0}, Exited with code {1}", process.Id, process.ExitCode);
+            return string.Format("Running, process ID={0}", process.Id);
         }
 
 

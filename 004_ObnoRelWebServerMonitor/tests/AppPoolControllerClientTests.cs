@@ -149,6 +149,15 @@ namespace ObnoRel.WebServer.Monitor.Tests
             WaitFor(() => client.hostProcess != null && client.hostProcess.Id != killed && Get(8091, "/one/") != null);
             hosts.Add(Process.GetProcessById(client.hostProcess.Id));
             AssertAppsAnswer();
+
+            // Stopped, the host keeps a round's heartbeat waiting; killed then, it fails that heartbeat.
+            killed = client.hostProcess.Id;
+            Process.Start("kill", "-STOP " + killed).WaitForExit();
+            Thread.Sleep(1000);
+            Process.GetProcessById(killed).Kill();
+            WaitFor(() => client.hostProcess != null && client.hostProcess.Id != killed && Get(8091, "/one/") != null);
+            hosts.Add(Process.GetProcessById(client.hostProcess.Id));
+            AssertAppsAnswer();
         }
 
         [Fact]
@@ -184,6 +193,24 @@ namespace ObnoRel.WebServer.Monitor.Tests
             Assert.True(oldHost.WaitForExit(5000));
             Assert.Equal("[Process never seen running]", old.GetHostProcessStatusUIText());
             AssertAppsAnswer();
+        }
+
+        [Fact]
+        public void RecycleEndedByTheServiceStopFailsWithItsReason()
+        {
+            AppPoolControllerClient client = StartMonitor();
+            globalStop.Set(); // The service stops before the new host answers.
+            Exception error = Record.Exception(() => client.Recycle());
+            // The new host, which no monitor watches.
+            foreach (string dir in Directory.GetDirectories("/proc"))
+            {
+                int pid;
+                if (int.TryParse(Path.GetFileName(dir), out pid) && !hosts.Exists(h => h.Id == pid) && File.Exists(dir + "/cmdline")
+                    && File.ReadAllText(dir + "/cmdline").Contains("uwshost.exe\0" + PoolID))
+                    Process.GetProcessById(pid).Kill();
+            }
+            Assert.IsType<ApplicationException>(error);
+            Assert.StartsWith("No answer from the host process", error.Message);
         }
 
         [Fact]
