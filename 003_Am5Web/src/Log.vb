@@ -110,7 +110,8 @@ Public Class Log
         ' Envoi du message sur le out s'il est initialisé ou ignore silencieusement.
         If instance Is Nothing OrElse instance.out Is Nothing Then Exit Sub
         ' Moves to the current end, so lines are appended and nothing already written is
-        ' overwritten. One thread at a time seeks and writes, so lines of concurrent requests stay whole.
+        ' overwritten. One thread at a time seeks and writes, so lines of concurrent requests
+        ' stay whole.
         SyncLock instance
             instance.fileout.Seek(0, SeekOrigin.End)
             instance.out.WriteLine(final)
