@@ -248,7 +248,7 @@ Public Class API
             ' Values outside 0 to 2 are dropped with no message and no exception event. Delay is
             ' used only for the Delay state.
             Select Case CType(DoorRelayState, Long)
-                Case Is > 2, Is < 0
+                Case Is > DoorRelayStates.Delay, Is < DoorRelayStates.Normal
                     'wrong value
                     Exit Sub
                 Case DoorRelayStates.ConstantON
@@ -474,7 +474,7 @@ Public Class API
             result = Mid(result, 9, Len(result) - 17)
             result = Replace(result, Chr(10), "")
             ' The reply is not trimmed here, so only exactly "1" counts as True.
-            Return CBool(IIf(result = "1", True, False))
+            Return result = "1"
         Catch ex As Exception
             RaiseEvent ExceptionHappen("API:isPollingNow", ex)
         End Try
@@ -559,7 +559,7 @@ Public Class API
                     AnEventRecord.EventType = CType(LogEVT.Trn_Type, AlarmEventRecord.EventTypes)
                     ' A type 10 event with Desc1 equal to 1 is reported as StartOfAlarm_Delayed
                     ' instead of its own type.
-                    If LogEVT.Desc1 = 1 And LogEVT.Trn_Type = 10 Then AnEventRecord.EventType = AlarmEventRecord.EventTypes.StartOfAlarm_Delayed
+                    If LogEVT.Desc1 = 1 And LogEVT.Trn_Type = AlarmEventRecord.EventTypes.StartOfAlarm_Immediate Then AnEventRecord.EventType = AlarmEventRecord.EventTypes.StartOfAlarm_Delayed
                     AnEventRecord.InputName = LogEVT.From_Name
                     If LogEVT.EmpPhoto = "Bus2" Then AnEventRecord.isFromBus2 = True Else AnEventRecord.isFromBus2 = False
                     AnEventRecord.isDoorContact = LogEVT.isDoorContact
@@ -597,7 +597,7 @@ Public Class API
                     AnEventRecord.db_TableLOG_ID = LogEVT.ID
                     ' For types 34 and 35, From_Name holds the reader name, so the reader fields
                     ' are filled and ControllerName is cleared.
-                    If LogEVT.Trn_Type = 34 Or LogEVT.Trn_Type = 35 Then
+                    If LogEVT.Trn_Type = TechnicalEventRecord.EventTypes.ReaderDisconnected Or LogEVT.Trn_Type = TechnicalEventRecord.EventTypes.ReaderConnected Then
                         AnEventRecord.db_ReaderID = LogEVT.Reader
                         AnEventRecord.ReaderName = LogEVT.From_Name
                         AnEventRecord.ControllerName = ""
@@ -611,7 +611,7 @@ Public Class API
                     AnEventRecord.EventType = CType(LogEVT.Trn_Type, UserEventRecord.EventTypes)
                     ' For 81 and 82, From_Name is the workstation. For the other user types, it is
                     ' the record screen, with details taken from Desc3.
-                    If LogEVT.Trn_Type = 81 Or LogEVT.Trn_Type = 82 Then
+                    If LogEVT.Trn_Type = UserEventRecord.EventTypes.Login Or LogEVT.Trn_Type = UserEventRecord.EventTypes.Logout Then
                         AnEventRecord.WorkStationName = LogEVT.From_Name
                     Else
                         AnEventRecord.RecordScreen = LogEVT.From_Name

@@ -6,12 +6,12 @@ Public Class CardholderFields
     ''' <summary>
     ''' Defaults to Cardholder.
     ''' </summary>
-    Public Type As CardholderTypes = 1
+    Public Type As CardholderTypes = CardholderTypes.Cardholder
     Public Badge As String
     ''' <summary>
     ''' Defaults to Wiegand.
     ''' </summary>
-    Public Technology As CardTechnologies = 3
+    Public Technology As CardTechnologies = CardTechnologies.Wiegand
     Public Photo, Department, Office_Phone, Access_Group, PIN_code, From_Date, To_Date As String
     Public Validated As Boolean = True
     Public Street, City, ZIP, Personal_Phone, Description, Car_Number, ID As String
