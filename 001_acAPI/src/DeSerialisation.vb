@@ -49,16 +49,16 @@ Friend Class DeSerialisation
                         ToReturn.Trn_Type = CInt(node.InnerText)
 
                     Case "From_Name"
-                        ToReturn.From_Name = CStr(node.InnerText)
+                        ToReturn.From_Name = node.InnerText
 
                     Case "Desc1"
                         ToReturn.Desc1 = CLng(node.InnerText)
 
                     Case "Desc2"
-                        ToReturn.Desc2 = CStr(node.InnerText)
+                        ToReturn.Desc2 = node.InnerText
 
                     Case "Desc3"
-                        ToReturn.Desc3 = CStr(node.InnerText)
+                        ToReturn.Desc3 = node.InnerText
 
                     Case "Reader"
                         ToReturn.Reader = CLng(node.InnerText)
@@ -82,18 +82,18 @@ Friend Class DeSerialisation
                         ToReturn.Soc2 = CLng(node.InnerText)
 
                     Case "EmpPhoto"
-                        ToReturn.EmpPhoto = CStr(node.InnerText)
+                        ToReturn.EmpPhoto = node.InnerText
 
                     Case "isDoorContact"
                         ' Only the exact text "1" gives True. "true", " 1" and "2" all give
                         ' False.
-                        ToReturn.isDoorContact = IIf(CStr(node.InnerText) = "1", True, False)
+                        ToReturn.isDoorContact = (node.InnerText = "1")
 
                     Case "isRTX"
-                        ToReturn.isRTX = IIf(CStr(node.InnerText) = "1", True, False)
+                        ToReturn.isRTX = (node.InnerText = "1")
 
                     Case "DoorName"
-                        ToReturn.DoorName = CStr(node.InnerText)
+                        ToReturn.DoorName = node.InnerText
 
                     Case "CameraID"
                         ToReturn.CameraID = CLng(node.InnerText)
