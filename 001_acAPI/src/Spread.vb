@@ -23,7 +23,7 @@ Friend Class Spread
     Private Const DEFAULT_SPREAD_PORT As Int32 = 4803
     Private Const MAX_PRIVATE_NAME As Int32 = 10
     ''' <summary>
-    ''' Must match the receive buffer in p_receive, declared as byteMess(140000).
+    ''' Also the size of the receive buffer in p_receive.
     ''' </summary>
     Private Const MAX_MESSAGE_LENGTH As Int32 = 140000
     ' Hard to tell though, if this can be changed, in that case need adjust buffer length as well.
@@ -39,6 +39,8 @@ Friend Class Spread
 
     ' Type of message to receive.  These can be OR'd with each other as well.
     Private Const MyServiceType As Long = &H100000
+    ' Service type of the messages sent.
+    Private Const SAFE_MESS As Int32 = &H20
 
     Private Const ILLEGAL_SPREAD As Int32 = -1
     Private Const COULD_NOT_CONNECT As Int32 = -2
@@ -189,10 +191,10 @@ Friend Class Spread
             Dim EndianMismatch As Long
             Dim num_groups As Long
             Dim Message_Type As Integer
-            Dim byteMess(140000) As Byte
+            Dim byteMess(MAX_MESSAGE_LENGTH) As Byte
             ' Room for the names of both groups asked for (max_groups 2).
             Dim byteGroups(2 * MAX_GROUP_NAME) As Byte
-            Dim byteSender(32) As Byte
+            Dim byteSender(MAX_GROUP_NAME) As Byte
             Dim receivedMessage As String = ""
             Dim strMsg As String
             ' On success r is the message length in bytes. AddToCollection reads r later, so
@@ -265,15 +267,15 @@ Friend Class Spread
 
     Public Function SpreadSend(ByVal Group As String, ByVal Buffer As String) As Boolean
         Try
-            ' True when myHttpSend returns text; not connected, an empty group or a failed
+            ' True when SendToGroup returns text; not connected, an empty group or a failed
             ' multicast give Nothing and so False.
-            Return Not (myHttpSend(Group, Buffer) Is Nothing)
+            Return Not (SendToGroup(Group, Buffer) Is Nothing)
         Catch ex As Exception
             RaiseEvent ExceptionHappen("Spread:SpreadSend", ex)
         End Try
     End Function
 
-    Private Function myHttpSend(ByVal group As String, ByVal Buffer As String) As String
+    Private Function SendToGroup(ByVal group As String, ByVal Buffer As String) As String
         '' sends a Message to the given group
         Dim Msg As String = Nothing
         Dim len As Long
@@ -287,14 +289,14 @@ Friend Class Spread
             ' Byte length as marshalled to ANSI, not the character count.
             len = getLen(Msg)
 
-            sendResult = SP_multicast(mbox, MAX_GROUP_NAME, group, 0, len, Msg)
+            sendResult = SP_multicast(mbox, SAFE_MESS, group, 0, len, Msg)
 
             If Not ValidateSpreadReturnValue(sendResult, "SP_multicast") Then Return Nothing
 
             Return Msg
 
         Catch ex As Exception
-            RaiseEvent ExceptionHappen("Spread:myHttpSend", ex)
+            RaiseEvent ExceptionHappen("Spread:SendToGroup", ex)
             Return Nothing
         End Try
 
@@ -455,7 +457,7 @@ Friend Class Spread
             ' 123. Nothing throws on ToString and returns an empty string.
             If Length = 0 Then Length = 2
             While Len(s) < Length : s = "0" & s.ToString() : End While
-            Return IIf(s Is Nothing, Nothing, s.ToString()).ToString()
+            Return s.ToString()
         Catch ex As Exception
             RaiseEvent ExceptionHappen("Spread:Zero", ex)
             Return ""
