@@ -213,10 +213,10 @@ Public Class API
         End Try
     End Sub
 
-    Public Function ImportCardHolder(ByVal a As CardholderFields) As ImportResults
+    Public Function ImportCardHolder(ByVal Holder As CardholderFields) As ImportResults
         Try
             Dim syncID As Long
-            SpreadSend(m_DestinationPCName, ObjComOper.ImportCardHolder(a, syncID))
+            SpreadSend(m_DestinationPCName, ObjComOper.ImportCardHolder(Holder, syncID))
             ' The syncID given to the builder is the key used to fetch the reply, so the request
             ' must be sent before the result is asked for.
             Dim result As String = ObjComOper.SyncGiveResult(syncID, False)
@@ -637,7 +637,7 @@ Public Class API
         End Try
     End Sub
 
-    Private Sub AnalyseDeniedReason(ByRef a As AccessEventRecord, ByVal DeniedValue As Integer, ByVal isEscort As Boolean)
+    Private Sub AnalyseDeniedReason(ByRef AccessRecord As AccessEventRecord, ByVal DeniedValue As Integer, ByVal isEscort As Boolean)
         Try
             ' Values under 250 are a bit mask read from the lowest bit up; 250 and above only set
             ' Denied_AccessGroup. Example: 37 becomes hex "25", then "00100101", reversed to
@@ -648,25 +648,25 @@ Public Class API
                 ' under 16 gives only "0000" from Binaire.
                 Dim Bin As String = Zero(Binaire(Dec2Hex(CStr(DeniedValue))), 8)
                 Bin = StrReverse(Bin)
-                If Mid(Bin, 1, 1) = "1" Then a.Denied_WrongFinger = True
-                If Mid(Bin, 2, 1) = "1" Then a.Denied_WrongKeypadCode = True
-                If Mid(Bin, 4, 1) = "1" Then a.Denied_Time = True
-                If Mid(Bin, 5, 1) = "1" Then a.Denied_APB = True
-                If Mid(Bin, 6, 1) = "1" Then a.Denied_ReaderNotAllowed = True
-                If Mid(Bin, 7, 1) = "1" Then a.Denied_SiteCode = True
+                If Mid(Bin, 1, 1) = "1" Then AccessRecord.Denied_WrongFinger = True
+                If Mid(Bin, 2, 1) = "1" Then AccessRecord.Denied_WrongKeypadCode = True
+                If Mid(Bin, 4, 1) = "1" Then AccessRecord.Denied_Time = True
+                If Mid(Bin, 5, 1) = "1" Then AccessRecord.Denied_APB = True
+                If Mid(Bin, 6, 1) = "1" Then AccessRecord.Denied_ReaderNotAllowed = True
+                If Mid(Bin, 7, 1) = "1" Then AccessRecord.Denied_SiteCode = True
 
                 ' Bits 3 and 8 mean different things for escort and non-escort events. Every other
                 ' bit means the same in both cases.
                 If isEscort Then
 
-                    If Mid(Bin, 3, 1) = "1" Then a.Denied_EscortTimeout = True
-                    If Mid(Bin, 8, 1) = "1" Then a.Denied_EscortNotAuthorized = True
+                    If Mid(Bin, 3, 1) = "1" Then AccessRecord.Denied_EscortTimeout = True
+                    If Mid(Bin, 8, 1) = "1" Then AccessRecord.Denied_EscortNotAuthorized = True
                 Else
-                    If Mid(Bin, 3, 1) = "1" Then a.Denied_FullorLock = True
-                    If Mid(Bin, 8, 1) = "1" Then a.Denied_InhibitedCardholder = True
+                    If Mid(Bin, 3, 1) = "1" Then AccessRecord.Denied_FullorLock = True
+                    If Mid(Bin, 8, 1) = "1" Then AccessRecord.Denied_InhibitedCardholder = True
                 End If
             Else
-                a.Denied_AccessGroup = True
+                AccessRecord.Denied_AccessGroup = True
             End If
         Catch ex As Exception
             RaiseEvent ExceptionHappen("API:AnalyseDeniedReason", ex)

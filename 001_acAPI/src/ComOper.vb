@@ -280,7 +280,7 @@ Friend Class ComOper
             Return ""
         End Try
     End Function
-    Public Function ImportCardHolder(ByVal a As CardholderFields, ByRef mySyncID As Long) As String
+    Public Function ImportCardHolder(ByVal Holder As CardholderFields, ByRef mySyncID As Long) As String
         Try
             Dim myDoc As New XmlDocument
             Dim ind As Integer
@@ -288,55 +288,55 @@ Friend Class ComOper
             ' SyncID is added first here, so it precedes the cardholder fields. In the other
             ' synchronous commands it follows CtrID.
             mySyncID = getSyncID(myDoc)
-            AddChild(myDoc, "Number", a.Number)
-            AddChild(myDoc, "Last_Name", a.Last_Name)
-            AddChild(myDoc, "First_Name", a.First_Name)
-            AddChild(myDoc, "Type", CStr(a.Type))
-            AddChild(myDoc, "Badge", a.Badge)
-            AddChild(myDoc, "Technology", CStr(a.Technology))
-            AddChild(myDoc, "Photo", a.Photo)
-            AddChild(myDoc, "Department", a.Department)
-            AddChild(myDoc, "Office_Phone", a.Office_Phone)
-            AddChild(myDoc, "Access_Group", a.Access_Group)
-            AddChild(myDoc, "PIN_code", a.PIN_code)
-            AddChild(myDoc, "From_Date", a.From_Date)
-            AddChild(myDoc, "To_Date", a.To_Date)
+            AddChild(myDoc, "Number", Holder.Number)
+            AddChild(myDoc, "Last_Name", Holder.Last_Name)
+            AddChild(myDoc, "First_Name", Holder.First_Name)
+            AddChild(myDoc, "Type", CStr(Holder.Type))
+            AddChild(myDoc, "Badge", Holder.Badge)
+            AddChild(myDoc, "Technology", CStr(Holder.Technology))
+            AddChild(myDoc, "Photo", Holder.Photo)
+            AddChild(myDoc, "Department", Holder.Department)
+            AddChild(myDoc, "Office_Phone", Holder.Office_Phone)
+            AddChild(myDoc, "Access_Group", Holder.Access_Group)
+            AddChild(myDoc, "PIN_code", Holder.PIN_code)
+            AddChild(myDoc, "From_Date", Holder.From_Date)
+            AddChild(myDoc, "To_Date", Holder.To_Date)
             ' Booleans are sent as "1" or "0", as in every other flag element.
-            AddChild(myDoc, "Validated", IIf(a.Validated, "1", "0"))
-            AddChild(myDoc, "Street", a.Street)
-            AddChild(myDoc, "City", a.City)
-            AddChild(myDoc, "ZIP", a.ZIP)
-            AddChild(myDoc, "Personal_Phone", a.Personal_Phone)
-            AddChild(myDoc, "Description", a.Description)
-            AddChild(myDoc, "Car_Number", a.Car_Number)
-            AddChild(myDoc, "ID", a.ID)
-            AddChild(myDoc, "Supervisor", IIf(a.Supervisor, "1", "0"))
-            AddChild(myDoc, "Label_1", a.Label_1)
-            AddChild(myDoc, "Label_2", a.Label_2)
-            AddChild(myDoc, "Label_3", a.Label_3)
-            AddChild(myDoc, "Label_4", a.Label_4)
-            AddChild(myDoc, "Company", a.Company)
-            AddChild(myDoc, "Lift_Program", a.Lift_Program)
-            AddChild(myDoc, "Parking_Users_Group", a.Parking_Users_Group)
-            AddChild(myDoc, "MultiSite_Type", CStr(a.MultiSite_Type))
-            AddChild(myDoc, "Site", a.Site)
-            AddChild(myDoc, "Personal_WP", a.Personal_WP)
-            AddChild(myDoc, "Personal_CL", a.Personal_CL)
-            AddChild(myDoc, "Keep_card_on_motorized_reader", IIf(a.Keep_card_on_motorized_reader, "1", "0"))
-            AddChild(myDoc, "No_APB", IIf(a.No_APB, "1", "0"))
-            AddChild(myDoc, "No_access_during_holidays", IIf(a.No_access_during_holidays, "1", "0"))
-            AddChild(myDoc, "Reset_APB", IIf(a.Reset_APB, "1", "0"))
-            AddChild(myDoc, "Need_Escort", IIf(a.Need_Escort, "1", "0"))
-            AddChild(myDoc, "Badge_Printing_Layout", a.Badge_Printing_Layout)
-            AddChild(myDoc, "Visited_person", a.Visited_person)
-            AddChild(myDoc, "Visited_person_location", a.Visited_person_location)
-            AddChild(myDoc, "Visit_purpose", a.Visit_purpose)
+            AddChild(myDoc, "Validated", IIf(Holder.Validated, "1", "0"))
+            AddChild(myDoc, "Street", Holder.Street)
+            AddChild(myDoc, "City", Holder.City)
+            AddChild(myDoc, "ZIP", Holder.ZIP)
+            AddChild(myDoc, "Personal_Phone", Holder.Personal_Phone)
+            AddChild(myDoc, "Description", Holder.Description)
+            AddChild(myDoc, "Car_Number", Holder.Car_Number)
+            AddChild(myDoc, "ID", Holder.ID)
+            AddChild(myDoc, "Supervisor", IIf(Holder.Supervisor, "1", "0"))
+            AddChild(myDoc, "Label_1", Holder.Label_1)
+            AddChild(myDoc, "Label_2", Holder.Label_2)
+            AddChild(myDoc, "Label_3", Holder.Label_3)
+            AddChild(myDoc, "Label_4", Holder.Label_4)
+            AddChild(myDoc, "Company", Holder.Company)
+            AddChild(myDoc, "Lift_Program", Holder.Lift_Program)
+            AddChild(myDoc, "Parking_Users_Group", Holder.Parking_Users_Group)
+            AddChild(myDoc, "MultiSite_Type", CStr(Holder.MultiSite_Type))
+            AddChild(myDoc, "Site", Holder.Site)
+            AddChild(myDoc, "Personal_WP", Holder.Personal_WP)
+            AddChild(myDoc, "Personal_CL", Holder.Personal_CL)
+            AddChild(myDoc, "Keep_card_on_motorized_reader", IIf(Holder.Keep_card_on_motorized_reader, "1", "0"))
+            AddChild(myDoc, "No_APB", IIf(Holder.No_APB, "1", "0"))
+            AddChild(myDoc, "No_access_during_holidays", IIf(Holder.No_access_during_holidays, "1", "0"))
+            AddChild(myDoc, "Reset_APB", IIf(Holder.Reset_APB, "1", "0"))
+            AddChild(myDoc, "Need_Escort", IIf(Holder.Need_Escort, "1", "0"))
+            AddChild(myDoc, "Badge_Printing_Layout", Holder.Badge_Printing_Layout)
+            AddChild(myDoc, "Visited_person", Holder.Visited_person)
+            AddChild(myDoc, "Visited_person_location", Holder.Visited_person_location)
+            AddChild(myDoc, "Visit_purpose", Holder.Visit_purpose)
             'All DFfields.... 
-            For ind = 1 To a.Col_DF_Names.Count
+            For ind = 1 To Holder.Col_DF_Names.Count
                 ' Runs from 1 to the name count, and reads the value at the same position. A
                 ' shorter Col_DF_Values throws, which abandons the whole import with "". Each name
                 ' becomes an element name, so an invalid one is skipped by AddChild.
-                AddChild(myDoc, a.Col_DF_Names.Item(ind).ToString, a.Col_DF_Values.Item(ind).ToString)
+                AddChild(myDoc, Holder.Col_DF_Names.Item(ind).ToString, Holder.Col_DF_Values.Item(ind).ToString)
             Next
             ImportCardHolder = getXML("ImportOneCardHolderXML", myDoc.OuterXml) 'No Property, just one
         Catch ex As Exception
@@ -638,9 +638,9 @@ Friend Class ComOper
     End Function
 
     ''' <summary>
-    ''' Param is a Byte, so 0 to 255 can be sent. It is 6 when omitted.
+    ''' Param is a Byte, so 0 to 255 can be sent. It is AllDB_NoBuffer (6) when omitted.
     ''' </summary>
-    Public Function CC_InitializeController(ByVal CtrID As Long, Optional ByVal WithoutCard As Boolean = False, Optional ByVal Param As Byte = 6) As String
+    Public Function CC_InitializeController(ByVal CtrID As Long, Optional ByVal WithoutCard As Boolean = False, Optional ByVal Param As Byte = API.EraseOptions.AllDB_NoBuffer) As String
         CC_InitializeController = ""
         Try
             Dim myDoc As New XmlDocument
