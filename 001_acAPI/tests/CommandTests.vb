@@ -3,7 +3,7 @@ Imports Xunit
 Imports acAPI
 
 ''' <summary>
-''' The command jobs through the Spread stand-in to the access-control server stand-in: what reached
+''' The commands, through the Spread stand-in to the access-control server stand-in: what reached
 ''' the server (the line it prints per command) or what came back. Synchronous calls need an X
 ''' display (SyncGiveResult calls Application.DoEvents): run under xvfb-run.
 ''' </summary>

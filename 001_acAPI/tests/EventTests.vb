@@ -3,10 +3,10 @@ Imports Xunit
 Imports acAPI
 
 ''' <summary>
-''' The event jobs: a message handed to API.ObjSpread_MessageArrive, as the Spread poller hands it,
+''' Events: a message handed to API.ObjSpread_MessageArrive, as the Spread poller hands it,
 ''' raises the matching API event.
 ''' </summary>
-Public Class EventJobsTests
+Public Class EventTests
 
     Private Shared Function Message(ByVal Cmd As String, ByVal Query As String) As String
         Return "<perform><cmd>" & Cmd & "</cmd><param><query>" & Query & "</query></param></perform>"
