@@ -36,8 +36,7 @@ namespace CassiniExplorer
             }
 
             HttpRequest req = this.Context.Request;
-            string redirectUrl = webAppConfig.GetExplorerDefaultRedirectionUrl(req.Url.Host, req.Url.Port, null, null, this.DefaultPortPreferences(), true);
-            return redirectUrl;
+            return webAppConfig.GetExplorerDefaultRedirectionUrl(req.Url.Host, req.Url.Port, null, null, this.DefaultPortPreferences(), true);
         }
 
         /// <summary>
@@ -81,8 +80,7 @@ namespace CassiniExplorer
             }
 
             HttpRequest req = this.Context.Request;
-            string[] redirectUrls = webAppConfig.GetAllExplorerRedirectionUrls(req.Url.Host, null, null);
-            return redirectUrls;
+            return webAppConfig.GetAllExplorerRedirectionUrls(req.Url.Host, null, null);
         }
 
         /// <summary>
@@ -98,9 +96,7 @@ namespace CassiniExplorer
 
         private int[] DefaultPortPreferences()
         {
-            int[] defaultGoodPorts;
-
-            defaultGoodPorts = new int[4] { 80, 443, 8080, 0 };
+            int[] defaultGoodPorts = new int[4] { 80, 443, 8080, 0 };
             defaultGoodPorts[3] = HttpContext.Current.Request.Url.Port;
             return defaultGoodPorts;
         }
@@ -124,8 +120,7 @@ namespace CassiniExplorer
                 return null;
             }
 
-            int cntListenIP = webAppConfig.ListenAddresses.Count;
-            if (cntListenIP == 0)
+            if (webAppConfig.ListenAddresses.Count == 0)
             {
                 return null;
             }

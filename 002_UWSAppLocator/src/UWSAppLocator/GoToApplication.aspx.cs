@@ -13,7 +13,7 @@ namespace UWSAppLocator
 
         private static readonly string[] appIdQsKeys = { "appid", "appguid" };
         private const string redirPortParamName = "redirports";
-        private static readonly char[] pathIntoSeparators = { '/', '\\' };
+        private static readonly char[] pathInfoSeparators = { '/', '\\' };
 
         private Guid? appID = null;
         private List<int> redirPorts = new List<int>();
@@ -161,8 +161,7 @@ namespace UWSAppLocator
 
         private void InitFromPathInfo()
         {
-            string pathInfo = this.Request.PathInfo;
-            string theInfo = pathInfo.TrimStart('/');
+            string theInfo = this.Request.PathInfo.TrimStart('/');
             if (string.IsNullOrEmpty(theInfo))
             {
                 return;
@@ -171,7 +170,7 @@ namespace UWSAppLocator
             // theInfo: (2) e570f62d-8af3-4d47-b022-a8cd919ce13b/default.aspx
             // theInfo: (3) R&D/SimpleViewState/default.aspx
 
-            string[] levels = theInfo.Split(pathIntoSeparators);
+            string[] levels = theInfo.Split(pathInfoSeparators);
             if (levels.Length < 1 || string.IsNullOrEmpty(levels[0]))
             {
                 return;
@@ -182,7 +181,7 @@ namespace UWSAppLocator
             {
                 return;
             }
-            string appIDStr = Server.UrlDecode((levelOneParts[0]));
+            string appIDStr = Server.UrlDecode(levelOneParts[0]);
             // appIDStr: (2) e570f62d-8af3-4d47-b022-a8cd919ce13b            
 
             Guid parsedAppID;
