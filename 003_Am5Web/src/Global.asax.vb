@@ -87,7 +87,6 @@ Public Class Global_asax
         ' Keeps the mapped path so storeUserPrefs can read it from the session instead of mapping
         ' it again.
         Session(usersConfigFile) = Server.MapPath(usersConfigFile)
-        Dim interval As String
         Dim ini As New INIFile
         Dim dataFile As String = "~/config/data.udl", AccessFile As String = "~/config/param.udl"
         Dim trans As New Translation("", Session("app_name"))
@@ -161,7 +160,7 @@ Public Class Global_asax
                 Try
                     orm.ORM.scalar("SELECT TOP 1 * FROM [user]")
                     Try
-                        Dim l As List(Of LogRecord) = orm.LogRecord.SelectLastRecords(1)
+                        orm.LogRecord.SelectLastRecords(1)
                         ' Connection was working fine and there are log records, so app is running; do nothing.
                     Catch ex2 As Exception
                         Dim msg As String = String.Format(trans.tr("app_not_running", "{0} is not running.<br /> Please start {0} and restart application", "Web"), Session("app_name"))

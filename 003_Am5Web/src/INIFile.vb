@@ -222,7 +222,7 @@ Public Class INIFile
             Sections.Clear()
             If String.IsNullOrEmpty(Value) Then Exit Property
             Using sr As New System.IO.StringReader(Value)
-                Dim name2, value2 As String
+                Dim keyName, keyValue As String
                 ' Value is not empty here, so the first ReadLine returns a line.
                 Dim curLine As String = sr.ReadLine.Trim
                 Dim curTrimmedLine As String = curLine.Trim
@@ -254,18 +254,18 @@ Public Class INIFile
                                 If curTrimmedLine.Contains(NameValueDelimChar) Then
                                     ' The split is at the first "=": "a=b=c" gives name "a" and
                                     ' value "b=c", and "a = b" gives "a " and " b".
-                                    name2 = curTrimmedLine.Substring(0, curTrimmedLine.IndexOf(NameValueDelimChar))
-                                    value2 = curTrimmedLine.Substring(name2.Length + 1)
+                                    keyName = curTrimmedLine.Substring(0, curTrimmedLine.IndexOf(NameValueDelimChar))
+                                    keyValue = curTrimmedLine.Substring(keyName.Length + 1)
                                 Else
-                                    name2 = curTrimmedLine
+                                    keyName = curTrimmedLine
                                     ' A line without "=" becomes a key with value Nothing.
-                                    value2 = Nothing
+                                    keyValue = Nothing
                                 End If
                                 If curSection Is Nothing Then
                                     curSection = New Section(Nothing)
                                     Sections.Add(curSection)
                                 End If
-                                curSection.Keys.Add(New Key(name2, value2))
+                                curSection.Keys.Add(New Key(keyName, keyValue))
                         End Select
                     End If
                     curLine = sr.ReadLine

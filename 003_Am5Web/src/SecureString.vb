@@ -94,20 +94,15 @@ Public Class SecureString
     End Function
 
     Private Function c_randomChar(ByVal t As CharType) As Char
-        Dim numbers As String
-
         If t = CharType.Random Then
             ' Picks letter, digit or punctuation with equal odds, then draws once from that set.
             Return c_randomChar(CType(NextRandom(0, 3), CharType))
         ElseIf t = CharType.C Then
-            numbers = CInt(NextRandom(0, chars.Length)).ToString()
-            Return chars.Chars(CInt(numbers))
+            Return chars.Chars(NextRandom(0, chars.Length))
         ElseIf t = CharType.D Then
-            numbers = CInt(NextRandom(0, digits.Length)).ToString()
-            Return digits.Chars(CInt(numbers))
+            Return digits.Chars(NextRandom(0, digits.Length))
         ElseIf t = CharType.P Then
-            numbers = CInt(NextRandom(0, punctuations.Length)).ToString()
-            Return punctuations.Chars(CInt(numbers))
+            Return punctuations.Chars(NextRandom(0, punctuations.Length))
         Else
             Throw New ArgumentException("Type de caractère invalide.")
         End If

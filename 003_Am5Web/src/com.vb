@@ -4,12 +4,12 @@ Module Com
     ''' e.g. Zero("5", 4) = "0005".
     ''' </summary>
     Public Function Zero(s As String, Optional Length As Integer = 0) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If Length = 0 Then Length = 2
         While Len(s) < Length : s = "0" & s : End While
         Zero = s
         Exit Function
-L0:
+ErrorHandler:
         Resume Next
     End Function
     ''' <summary>

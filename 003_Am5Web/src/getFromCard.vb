@@ -125,8 +125,8 @@ Public Class getFromCard
             Dim format As DateTimeFormatInfo = DateTimeFormatInfo.CurrentInfo
             ' The text depends on the server culture's short date and time patterns, not on a
             ' fixed format.
-            Dim isoDateFormat As String = format.ShortDatePattern & " " & format.ShortTimePattern
-            Return """" & (CDate(value)).ToString(isoDateFormat) & """"
+            Dim dateTimePattern As String = format.ShortDatePattern & " " & format.ShortTimePattern
+            Return """" & (CDate(value)).ToString(dateTimePattern) & """"
         End If
         ' Backslashes are escaped first, so the backslashes added for CR, LF, tabs and quotes are
         ' not doubled.

@@ -145,8 +145,7 @@ Public Class ORM
     End Function
     Private Shared Function query(ByRef sql As String) As OleDbDataReader
         Dim cmd As OleDbCommand = createCommand(sql)
-        Dim rd As OleDbDataReader = cmd.ExecuteReader()
-        Return rd
+        Return cmd.ExecuteReader()
     End Function
     Friend Shared Function nonQuery(ByRef sql As String) As Integer
         Dim start As DateTime = DateTime.Now

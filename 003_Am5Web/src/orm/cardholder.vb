@@ -13,7 +13,7 @@ Public Class Cardholder
 
     Public Num As String
 
-    Public type As Integer = 1
+    Public type As Integer = acAPI.CardholderFields.CardholderTypes.Cardholder
 
     Public badge As String
     Public photo As String
@@ -56,8 +56,7 @@ Public Class Cardholder
         For Each col In cols
             filters.Add(col + " LIKE ('%" + filter.Replace("'", "''") + "%')")
         Next
-        Dim filterClause = " AND (" & String.Join(" OR ", filters.ToArray()) & ")"
-        Return filterClause
+        Return " AND (" & String.Join(" OR ", filters.ToArray()) & ")"
     End Function
 
     Public Sub New()
@@ -90,7 +89,7 @@ Public Class Cardholder
         Dim sql = "select id from empType inner join [parameters] on emptype.lang = [parameters].lang where caption = '" & Replace(caption, "'", "''") & "'"
         Dim t = ORM.scalar(sql)
         If t Is Nothing Then
-            Return 3
+            Return acAPI.CardholderFields.CardholderTypes.DELETED
         End If
         Return t
     End Function
@@ -99,8 +98,8 @@ Public Class Cardholder
         Dim sql = "select caption from empType inner join [parameters] on emptype.lang = [parameters].lang where id = " & type.ToString()
         Dim caption = ORM.scalar(sql)
         If caption Is Nothing Then
-            ' With no matching id, the name of enum value 3 is used instead of a caption.
-            Return CType(3, acAPI.CardholderFields.CardholderTypes).ToString
+            ' With no matching id, the enum name DELETED is used instead of a caption.
+            Return acAPI.CardholderFields.CardholderTypes.DELETED.ToString
         End If
         Return caption
     End Function
@@ -154,7 +153,7 @@ Public Class Cardholder
     ''' </summary>
     Public Function delete() As Boolean
         Dim t = type
-        type = 3
+        type = acAPI.CardholderFields.CardholderTypes.DELETED
         Dim ret = save()
         If Not ret Then type = t
         Return ret
