@@ -43,7 +43,7 @@ Public Class Cardholders1
     Private Sub applyAuth()
         Dim u As Am5Web.orm.User = Session.Item("user")
         Dim auth As Integer = u.getAuthForScreen(11)
-        If auth = 2 Then
+        If auth = Authorizations.Visualisation Then
             RadGrid1.MasterTableView.EditFormSettings.CaptionFormatString = "Warning: Read-only mode"
             RadGrid1.MasterTableView.GetColumn("DeleteColumn").Visible = False
 
@@ -60,7 +60,7 @@ Public Class Cardholders1
     ' Level 2 of screen 11 is read-only: no cardholder is saved or deleted.
     Private Function isReadOnly() As Boolean
         Dim u As Am5Web.orm.User = Session.Item("user")
-        Return u.getAuthForScreen(11) = 2
+        Return u.getAuthForScreen(11) = Authorizations.Visualisation
     End Function
 
     Private Sub lateTranslatePage()
@@ -109,8 +109,8 @@ Public Class Cardholders1
 
     Protected Sub RadGrid1_UpdateCommand(ByVal source As Object, ByVal e As GridCommandEventArgs) Handles RadGrid1.UpdateCommand
         Dim form = CType(e.Item.FindControl("EditFormControl"), CardholdersEditForm)
-        Dim u As orm.Cardholder = form.DataItem
-        Dim resSave As Boolean = Not isReadOnly() AndAlso u.save
+        Dim card As orm.Cardholder = form.DataItem
+        Dim resSave As Boolean = Not isReadOnly() AndAlso card.save
         If resSave Then
             setMessage("Item sent to update")
             autoRefresh()
@@ -148,10 +148,10 @@ Public Class Cardholders1
 
         Dim keyname = RadGrid1.MasterTableView.DataKeyNames(0)
         Dim keyValue = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)(keyname)
-        Dim u As orm.Cardholder
+        Dim card As orm.Cardholder
 
-        u = orm.Cardholder.getByID(keyValue)
-        If Not isReadOnly() AndAlso u.delete() Then
+        card = orm.Cardholder.getByID(keyValue)
+        If Not isReadOnly() AndAlso card.delete() Then
             setMessage("Item sent to be deleted")
             autoRefresh()
         Else
@@ -162,8 +162,8 @@ Public Class Cardholders1
 
     Protected Sub RadGrid1_InsertCommand(ByVal sender As Object, ByVal e As Telerik.Web.UI.GridCommandEventArgs) Handles RadGrid1.InsertCommand
         Dim form = CType(e.Item.FindControl("EditFormControl"), CardholdersEditForm)
-        Dim u As orm.Cardholder = form.DataItem
-        Dim resSave As Boolean = Not isReadOnly() AndAlso u.save
+        Dim card As orm.Cardholder = form.DataItem
+        Dim resSave As Boolean = Not isReadOnly() AndAlso card.save
 
         If resSave Then
             setMessage("Item sent to be inserted")
@@ -191,8 +191,7 @@ Public Class Cardholders1
     End Sub
 
     Private Function getDataSource() As DataTable
-        Dim dt As DataTable = orm.Cardholder.getCardholders(RadGrid1.PageSize, RadGrid1.CurrentPageIndex, Session.Item("filterString"))
-        Return dt
+        Return orm.Cardholder.getCardholders(RadGrid1.PageSize, RadGrid1.CurrentPageIndex, Session.Item("filterString"))
     End Function
 
 End Class

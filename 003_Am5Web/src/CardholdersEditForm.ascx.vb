@@ -141,8 +141,8 @@ Public Class CardholdersEditForm
         Dim user As orm.User = Session("user")
         Dim auth As Integer = user.getAuthForScreen(11)
 
-        ' Only the value 2 hides the OK button. Any other value leaves saving available.
-        If (auth = 2) Then
+        ' Only Visualisation (2) hides the OK button. Any other value leaves saving available.
+        If (auth = Authorizations.Visualisation) Then
             OKButton.Visible = False
         End If
     End Sub

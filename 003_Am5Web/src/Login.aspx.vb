@@ -75,10 +75,10 @@ Partial Public Class Login
 
     Protected Sub login()
         Dim dest As Object
-        Dim a As Global_asax = Context.ApplicationInstance
+        Dim app As Global_asax = Context.ApplicationInstance
         Dim usr As String = Request("Email")
         Dim pwd As String = Request("Passwd")
-        Dim authenticated As Boolean = a.authenticate(usr, pwd)
+        Dim authenticated As Boolean = app.authenticate(usr, pwd)
         If authenticated Then
             dest = Session("RedirectAfterLogin")
             Log.debug("redirecting to: " + dest)

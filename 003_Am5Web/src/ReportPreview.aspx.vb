@@ -27,18 +27,18 @@ Public Class ReportPreview
             Return
         End If
 
-        Dim a As Assembly = Assembly.GetAssembly(GetType(ReportPreview))
-        Dim report As Report = CType(a.CreateInstance("Am5Web." + reportKey), Telerik.Reporting.Report)
+        Dim reportAssembly As Assembly = Assembly.GetAssembly(GetType(ReportPreview))
+        Dim report As Report = CType(reportAssembly.CreateInstance("Am5Web." + reportKey), Telerik.Reporting.Report)
         Dim sql As String = CType(report.DataSource, SqlDataSource).SelectCommand
 
         ' Non QUERY mode reports defines the filter in Session(reportname)
-        Dim obj As Object = Session(reportKey)
+        Dim reportFilter As Object = Session(reportKey)
 
-        If (TypeOf obj Is String) Then
-            sql = obj
+        If (TypeOf reportFilter Is String) Then
+            sql = reportFilter
         Else
             ' A generic mode report defines its filter values in a dictionary
-            sql = applyFilter(sql, obj)
+            sql = applyFilter(sql, reportFilter)
         End If
         CType(report.DataSource, SqlDataSource).SelectCommand = sql
         Page.Title = translatePage(report) & Now.ToString(" - HH:mm:ss")
@@ -49,12 +49,12 @@ Public Class ReportPreview
     Private Function translatePage(ByRef report As Telerik.Reporting.Report) As String
 
         Dim tr As Translation = Session("Translation")
-        Dim s As String = ""
+        Dim reportTitle As String = ""
 
         If TypeOf report Is Report1 Then
             Dim r As Report1 = report
-            s = tr.tr("rptChoice_JournalSimple", r.TextBox2.Value, "All", "", "Field")
-            r.TextBox2.Value = s
+            reportTitle = tr.tr("rptChoice_JournalSimple", r.TextBox2.Value, "All", "", "Field")
+            r.TextBox2.Value = reportTitle
             r.txtDate.Value = tr.tr("Date", r.txtDate.Value, "rptJournal", "", "Field")
             r.txtTransaction.Value = tr.tr("Transaction", r.txtTransaction.Value, "rptJournal", "", "Field")
             r.txtFrom.Value = tr.tr("From", r.txtFrom.Value, "rptJournal", "", "Field")
@@ -63,15 +63,15 @@ Public Class ReportPreview
             r.TextBox9.Value = "= '" & tr.tr("Page", "Page", "rptJournal", "", "Field") & " ' + PageNumber + ' / ' + PageCount"
         ElseIf TypeOf report Is Report2 Then
             Dim r As Report2 = report
-            s = tr.tr("Top10Events", r.titleTextBox.Value, "Web", "", "Field")
-            r.titleTextBox.Value = s
+            reportTitle = tr.tr("Top10Events", r.titleTextBox.Value, "Web", "", "Field")
+            r.titleTextBox.Value = reportTitle
             r.TextBox3.Value = tr.tr("FootNote", "Printed on", "rptJournal", "", "Field") & " " & Now
             r.TextBox9.Value = "= '" & tr.tr("Page", "Page", "rptJournal", "", "Field") & " ' + PageNumber + ' / ' + PageCount"
             r.eventCaptionCaptionTextBox.Value = tr.tr("EventCaption", r.eventCaptionCaptionTextBox.Value, "Web", "", "Field")
             r.cntCaptionTextBox.Value = tr.tr("Count", r.cntCaptionTextBox.Value, "Web", "", "Field")
         End If
 
-        Return s
+        Return reportTitle
 
     End Function
 

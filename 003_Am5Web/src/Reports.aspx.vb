@@ -202,17 +202,16 @@ Public Class Reports
             TodayButton1_Click(Nothing, Nothing)
             ' The same key is used in both branches, so page scripts always see exactly one
             ' isPostBack variable.
-            ClientScript.RegisterClientScriptBlock(Me.[GetType](), "IsPostBack", "var isPostBack = false;", True)
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), "IsPostBack", "var isPostBack = false;", True)
             translatePage()
         Else
-            ClientScript.RegisterClientScriptBlock(Me.[GetType](), "IsPostBack", "var isPostBack = true;", True)
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), "IsPostBack", "var isPostBack = true;", True)
         End If
 
         ' Mostra/nasconde i filtri in base al Report selezionato
         setVisibleFilters()
 
         ' Imposta il formato delle date sui calendari e sugli input di testo dei calendari
-        Dim df As DateTimeFormatInfo = DateTimeFormatInfo.CurrentInfo()
         ' The date format comes from the session on every load, so it follows the user's setting,
         ' not the server culture.
         FromDate1.DateInput.DateFormat = CStr(Session("date_format"))
