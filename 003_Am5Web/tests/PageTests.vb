@@ -2,10 +2,10 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' The jobs of the served application, each through its pages as a browser uses them.
+''' The served application's pages, each used as a browser uses them.
 ''' </summary>
 <Collection("Served")>
-Public Class JobTests
+Public Class PageTests
 
     Private Shared Function Rows(ByVal html As String) As List(Of KeyValuePair(Of String, String))
         Return Regex.Matches(html, "<tr style=""color:(\w+);"">\s*<td>([^<]*)</td>").Cast(Of Match)() _
