@@ -651,8 +651,7 @@ namespace ObnoRel.WebServer.Monitor
                 {
                     // Removed applications are unloaded before new or changed ones start. Failures
                     // are silently ignored.
-                    List<ListenEndpoint> listen13List = new List<ListenEndpoint>(this.appPoolConfigData.Applications.Values);
-                    ListenEndpoint[] listenInfoList = listen13List.ToArray();
+                    ListenEndpoint[] listenInfoList = new List<ListenEndpoint>(this.appPoolConfigData.Applications.Values).ToArray();
 
                     controllerProxy.UnloadRemovedApps(listenInfoList);
                     controllerProxy.StartNewAppsAndRestartChanged(listenInfoList, true);
