@@ -41,9 +41,7 @@ Public Class Cardholders1
     End Sub
 
     Private Sub applyAuth()
-        Dim u As Am5Web.orm.User = Session.Item("user")
-        Dim auth As Integer = u.getAuthForScreen(11)
-        If auth = Authorizations.Visualisation Then
+        If isReadOnly() Then
             RadGrid1.MasterTableView.EditFormSettings.CaptionFormatString = "Warning: Read-only mode"
             RadGrid1.MasterTableView.GetColumn("DeleteColumn").Visible = False
 
